@@ -1,0 +1,3 @@
+Public Interface IMain
+    Function exchange(ByVal str As String) As String
+End Interface
