@@ -2,7 +2,7 @@ Imports mitetia.middleware.client.layer1.l1
 Imports Mitetia.Pki.Identity.Pi2.Common
 
 Friend Class CWsInt
-    Inherits CWsSrv
+    Inherits l1.CWsSrv
 
     Private Shared m_gSTR As String
 

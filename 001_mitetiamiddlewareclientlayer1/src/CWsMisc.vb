@@ -5,7 +5,7 @@ Imports Mitetia.Pki.Identity.Pi2.Common
 Imports System.Net
 
 Friend Class CWsMisc
-    Inherits CWsSrv
+    Inherits l1.CWsSrv
 
     Private Shared m_gSTR As String
 

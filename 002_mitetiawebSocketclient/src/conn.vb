@@ -54,7 +54,7 @@ Public MustInherit Class CConn
     Public m_vXmlElementRes As XmlElement
     Public m_vXmlNamespaceManager As XmlNamespaceManager
     '
-    Public m_vWebSocket As WebSocket
+    Public m_vWebSocket As WebSocket4Net.WebSocket
     Public m_vTaskCompletionSource As System.Threading.Tasks.TaskCompletionSource(Of Object)
 
     Friend Shared m_gvCLoggingEnvironment As New CLoggingEnvironment
@@ -381,7 +381,7 @@ Public MustInherit Class CConn
             logOk("fReq", String.Format("{0} to CONNECTING", m_vE_STATE))
             m_vE_STATE = E_STATE.CONNECTING
             '
-            m_vWebSocket = New WebSocket(String.Format("wss://127.0.0.1:{0}/", m_iTcp), Nothing, Nothing, Nothing, Nothing, Nothing, WebSocketVersion.DraftHybi00, Nothing,
+            m_vWebSocket = New WebSocket4Net.WebSocket(String.Format("wss://127.0.0.1:{0}/", m_iTcp), Nothing, Nothing, Nothing, Nothing, Nothing, WebSocketVersion.DraftHybi00, Nothing,
                 Security.Authentication.SslProtocols.Tls _
                 Or Security.Authentication.SslProtocols.Tls11 _
                 Or Security.Authentication.SslProtocols.Tls12, 0)

@@ -15,7 +15,7 @@ Public Class CConfig
     ''' <summary>
     ''' X509Certificate2 will be used as client certificate for web-socket connection.
     ''' </summary>
-    Public Shared m_gvX509Certificate2 As Security.Cryptography.X509Certificates.X509Certificate2
+    Public Shared m_gvX509Certificate2 As System.Security.Cryptography.X509Certificates.X509Certificate2
 
     ''' <summary>
     ''' Read configuration file from cache dir.
@@ -139,7 +139,7 @@ l_End:
 
         ' The "mitetia.web" section must exist, because the attribute reads below need a
         ' non-null element.
-        Dim xmlElement As XmlElement = CType(Configuration.ConfigurationManager.GetSection("mitetia.web"), XmlElement)
+        Dim xmlElement As XmlElement = CType(System.Configuration.ConfigurationManager.GetSection("mitetia.web"), XmlElement)
         m_gstrUrl = xmlElement.GetAttribute("repo")
 
         ' Without a repo the local section itself is returned. No client certificate or cache
@@ -150,7 +150,7 @@ l_End:
             If Not (strCert = "") Then
                 ' A path without ":" is taken as relative to the application root.
                 If (strCert.IndexOf(":"c) = -1) Then strCert = String.Format("{0}{1}", HttpRuntime.AppDomainAppPath, strCert)
-                m_gvX509Certificate2 = New Security.Cryptography.X509Certificates.X509Certificate2(strCert)
+                m_gvX509Certificate2 = New System.Security.Cryptography.X509Certificates.X509Certificate2(strCert)
             End If
 
             m_gstrCacheConfigDir = xmlElement.GetAttribute("cacheConfigDir")

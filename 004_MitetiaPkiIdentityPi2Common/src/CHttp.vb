@@ -32,7 +32,7 @@ Public Class CHttp
     Public m_strEx As String
     Public m_vStringBuilder As StringBuilder
     Public m_vHttpWebResponse As HttpWebResponse
-    Public m_vX509Certificate As Security.Cryptography.X509Certificates.X509Certificate
+    Public m_vX509Certificate As System.Security.Cryptography.X509Certificates.X509Certificate
     Public m_vCookieContainer As CookieContainer
 
     ''' <summary>

@@ -346,7 +346,7 @@ Public Class CMisc
     nIdx = 0
     Array.Copy(abyte0, 0, abyte, nIdx, abyte0.Length)
     nIdx = nIdx + abyte0.Length
-    abyte0 = vRSACryptoServiceProvider.SignHash(vSHA1Managed.ComputeHash(aByteHash), "sha1")
+    abyte0 = vRSACryptoServiceProvider.SignHash(vSHA1Managed.ComputeHash(aByteHash), CryptoConfig.MapNameToOID("SHA1"))
     Array.Copy(abyte0, 0, abyte, nIdx, abyte0.Length)
     nIdx = nIdx + abyte0.Length
     abyte0 = BitConverter.GetBytes(vX509Certificate2.RawData.Length)
@@ -390,7 +390,7 @@ Public Class CMisc
     strData = vUTF8Encoding.GetString(abyte, nIdx, abyte.Length - nIdx)
     abyte0 = vSHA1Managed.ComputeHash(vUTF8Encoding.GetBytes(strData))
     vRSACryptoServiceProvider = CType(vX509Certificate2.PublicKey.Key, RSACryptoServiceProvider)
-    If vRSACryptoServiceProvider.VerifyHash(abyte0, "sha1", aByteSignature) = False Then Throw New Exception("invalid signature:modified")
+    If vRSACryptoServiceProvider.VerifyHash(abyte0, CryptoConfig.MapNameToOID("SHA1"), aByteSignature) = False Then Throw New Exception("invalid signature:modified")
     astr = strData.Split("$"c)
     vDateTime = DateTime.ParseExact(astr(0), "yyyy/MM/dd-HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
     If DateTime.Now.Subtract(vDateTime).TotalSeconds > 60 Then Throw New Exception("invalid signature: too old")

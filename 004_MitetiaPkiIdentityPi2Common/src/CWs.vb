@@ -143,7 +143,7 @@ Public Class CWs
     ''' value or element inner text equals strVal. The caller's CError is snapshot and restored
     ''' on success, so the defaults and detail set here persist only when the check throws.
     ''' </summary>
-    Function SelectSingleNodeCheck(vCError As CError, strPath As String, strVal As String,
+    Function SelectSingleNodeCheck(vCError As CError, strPath As String, Optional strVal As String = "",
                                    Optional vXmlElementCtxt As XmlElement = Nothing, Optional bRequired As Boolean = True) As XmlNode
         Dim vXmlNode As XmlNode
         Dim strParam As String = ""

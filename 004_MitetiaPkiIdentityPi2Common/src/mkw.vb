@@ -107,7 +107,7 @@ Public MustInherit Class CWsClt
             '*****   CHECK SINTASSI GENERALE RESPONSE IN XML-STRING -> XmlRoot returned
             '*********************************
             XmlCheck()
-            Exchange = XmlElemGetWithnoDefaultNs(m_vXmlElement)
+            Exchange = XmlElemGetWithnoDefaultNs(m_vXmlElement, False)
             LogExch(False)
         Catch ex As Exception
             ' When no reply host was read, the URL's host is logged instead.
@@ -115,7 +115,7 @@ Public MustInherit Class CWsClt
                 Dim uri As Uri = New Uri(m_strUrl)
                 m_strHost = uri.Host
             End If
-            ThrowCError(New CError("err.gen", , "in WS Exchange", "general", ex.Message), True)
+            ThrowCError(New CError("err.gen", "", "in WS Exchange", "general", ex.Message), True, False)
             If (m_strParamOut = "") Then m_strParamOut = m_vArrayListCError.Item(0).ToString()
             LogExch(True)
             ' The new exception carries only text. Callers that need the structured error read
@@ -192,7 +192,7 @@ Public MustInherit Class CWsClt
             vXmlDocument.LoadXml(m_strParamOut)
             m_vXmlElement = vXmlDocument.DocumentElement
         Catch ex As Exception
-            ThrowCError(New CError("err.xml.syntax", , "xml parsing of the response", "bad syntax", ex.Message), , True)
+            ThrowCError(New CError("err.xml.syntax", "", "xml parsing of the response", "bad syntax", ex.Message), , True)
         End Try
 
         '*****  check sintassi valida
