@@ -1,0 +1,1 @@
+<%@ WebService Class="Mitetia.Pki.Identity.Pi2.Common.CWsSrvAsmx" Language="C#" %>
