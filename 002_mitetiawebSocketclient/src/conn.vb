@@ -33,6 +33,7 @@ Public MustInherit Class CConn
 
     Friend Shared m_gaCConnGob() As CConnGlob
     Friend Shared m_gvSemaphore As System.Threading.Semaphore
+    Friend Shared m_gvSemaphoreOpen As New System.Threading.SemaphoreSlim(1, 1)
 
     Friend Const POOL_N As Integer = 10
 
@@ -393,9 +394,15 @@ Public MustInherit Class CConn
 
             ' Created before Open so evt_opened or evt_error finds it.
             m_vTaskCompletionSource = New System.Threading.Tasks.TaskCompletionSource(Of Object)
-            m_vWebSocket.Open()
+            ' WebSocket4Net keeps one draft-76 handshake state for all its sockets: one open at a time.
+            Await m_gvSemaphoreOpen.WaitAsync()
+            Try
+                m_vWebSocket.Open()
 
-            Await m_vTaskCompletionSource.Task
+                Await m_vTaskCompletionSource.Task
+            Finally
+                m_gvSemaphoreOpen.Release()
+            End Try
             m_vTaskCompletionSource = Nothing
         End If
         '

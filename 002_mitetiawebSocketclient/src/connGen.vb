@@ -122,9 +122,9 @@ Implements IConnGen
 
             End SyncLock
 
-            ' A START connection left with another port or timeout is closed silently before the
-            ' new settings are put on it.
-            If vCConnGlob.m_vE_STATE = CConn.E_STATE.START AndAlso (Not (vCConnGlob.m_iTcp = m_iTcp) _
+            ' A connected connection left with another port or timeout is closed silently before the
+            ' new settings are put on it, so the next request connects to the port asked for.
+            If vCConnGlob.m_vE_STATE = CConn.E_STATE.CONNECTED AndAlso (Not (vCConnGlob.m_iTcp = m_iTcp) _
                  Or Not (vCConnGlob.m_iTo = m_iTo)) Then
                 vCConnGlob.closeSilent()
             End If
@@ -157,16 +157,17 @@ Implements IConnGen
             Throw New CException(-2146232832, ex.Message)
         Finally
 
-            ' Release only a wait that was actually done.
-            If bSemaphoreWaitDone Then
-                CConn.m_gvSemaphore.Release()
-            End If
-
             If Not (vCConnGlob Is Nothing) Then
                 ' Cleared under the pool lock, so a scan never reads the flag while it changes.
                 SyncLock CConn.m_gvSemaphore
                     vCConnGlob.m_bPoolBusy = False
                 End SyncLock
+            End If
+
+            ' Release only a wait that was actually done, after the connection is free again, so
+            ' the caller it lets in finds it.
+            If bSemaphoreWaitDone Then
+                CConn.m_gvSemaphore.Release()
             End If
         End Try
 

@@ -11,7 +11,7 @@ Friend Class COriginCtlOpPub
     ''' </summary>
     Private m_strId As String = String.Format("{0}_{1}",
         Environment.MachineName,
-        Process.GetCurrentProcess.SessionId
+        Diagnostics.Process.GetCurrentProcess.SessionId
     )
     Private m_vHashtable As Hashtable
 

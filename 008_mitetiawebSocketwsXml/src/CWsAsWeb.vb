@@ -18,10 +18,8 @@ Public Class CWsAsWeb
 
 		' Directory of this assembly, used to find the engine exe alongside it.
 		m_gstrDir = System.Reflection.Assembly.GetExecutingAssembly().Location
-		' The location must contain a backslash. Otherwise LastIndexOf gives -1 and Substring
-		' throws.
-		m_gstrDir = m_gstrDir.Substring(0, m_gstrDir.LastIndexOf("\"c))
-		m_gstrVer = String.Format("e{0}/w{1}", System.Reflection.AssemblyName.GetAssemblyName(m_gstrDir & "\mitetia.webSocket.engine.exe").Version.ToString(), System.Reflection.AssemblyName.GetAssemblyName(m_gstrDir & "\mitetia.webSocket.wsXml.dll").Version.ToString())
+		m_gstrDir = m_gstrDir.Substring(0, m_gstrDir.LastIndexOf(IO.Path.DirectorySeparatorChar))
+		m_gstrVer = String.Format("e{0}/w{1}", System.Reflection.AssemblyName.GetAssemblyName(IO.Path.Combine(m_gstrDir, "mitetia.webSocket.engine.exe")).Version.ToString(), System.Reflection.AssemblyName.GetAssemblyName(IO.Path.Combine(m_gstrDir, "mitetia.webSocket.wsXml.dll")).Version.ToString())
 	End Sub
 
 	Public Shared Sub gTerm()

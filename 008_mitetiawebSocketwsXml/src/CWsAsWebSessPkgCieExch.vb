@@ -136,7 +136,7 @@ Public Class CWsAsWebSessPkgCieExch
         m_vAs2Context = New AS2COMCONTEXTLib.As2Context
       Else
         ' With False the registered context is only looked up, not quit, before the reset.
-        m_vAs2Context = fContextStateQuit(False).Item(1)
+        m_vAs2Context = fContextStateQuit(False)(1)
       End If
 
       m_vAs2Context.Reset()

@@ -134,6 +134,7 @@ Dim vFileVersionInfo As FileVersionInfo
  Else If m_strType <> "" Then
   strDirVer = String.Format("{0}\wskPkg\{1}\v_{2}", m_gvCGlobal.m_strDirAwSys, m_strProgId, m_strV)
   If Not Directory.Exists(strDirVer) Then
+   m_strRes &= "/>"
    check= "version mismatch"
   Else
    m_strRes &= "/>"

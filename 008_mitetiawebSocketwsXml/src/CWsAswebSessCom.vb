@@ -119,7 +119,7 @@ MANIFEX:
             Dim strVer As String
 
             SyncLock m_gvCGlobal
-                strPathUserPkg = String.Format("{0}\Mitetia\webSocket\wskPkg\{1}", System.Environment.GetEnvironmentVariable("LOCALAPPDATA"), strProgId)
+                strPathUserPkg = String.Format("{0}\Mitetia\webSocket\wskPkg\{1}", System.Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), strProgId)
                 bfLogging.Write("CWsAswebSessCom::fCreate", "", String.Format(".net binding pkgDir={0} ver={1}", strPathUserPkg, strVersion))
                 gfCreateCleanup(strPathUserPkg, 5)
                 If strVersion <> "" Then
@@ -131,7 +131,7 @@ MANIFEX:
                 Else
                     Directory.CreateDirectory(strPathUserPkg)
 
-                    For Each dir In From x In Directory.EnumerateDirectories(strPathUserPkg, "v_*") Order By x Descending
+                    For Each dir As String In From x In Directory.EnumerateDirectories(strPathUserPkg, "v_*") Order By x Descending
                         strPathVer = String.Format("{0}\{1}", strPathUserPkg, Path.GetFileName(dir))
                         GoTo ESTRAS
                     Next
@@ -153,7 +153,7 @@ MANIFEX:
                     End If
 
                     strVer = ""
-                    For Each dir In Directory.EnumerateDirectories(strPathSysPkg, "v_*").OrderByDescending(Function(x) x, New CComparer)
+                    For Each dir As String In Directory.EnumerateDirectories(strPathSysPkg, "v_*").OrderByDescending(Function(x) x, New CComparer)
                         strVer = Path.GetFileName(dir)
                         Exit For
                     Next
@@ -179,7 +179,11 @@ ESTRAS:
             m_vType = CAssembly.GetType(strNamespaceClassname)
         Else
             bfLogging.Write("CWsAswebSessCom::fCreate", "", String.Format("loading assembly through COM {0}", strProgId))
-            m_vType = Type.GetTypeFromProgID(strProgId)
+            Try
+                m_vType = Type.GetTypeFromProgID(strProgId)
+            Catch ex As NotImplementedException ' Mono has no COM activation: its CreateObject finds the class by its ProgId attribute
+                m_vType = CreateObject(strProgId).GetType()
+            End Try
         End If
 
         If m_vType Is Nothing Then
@@ -202,7 +206,7 @@ ESTRAS:
             End If
             bfLogging.Write("CWsAswebSessCom::fCreateCleanup", "", String.Format("B {0}", strPathUserPkg))
 
-            For Each dir In l.OrderByDescending(Function(tmp) tmp, New CComparer)
+            For Each dir As String In l.OrderByDescending(Function(tmp) tmp, New CComparer)
                 c += 1
                 If c <= n Then
                     Continue For

@@ -1,0 +1,203 @@
+Imports System.Collections.Concurrent
+Imports Client.Tests.CEngine
+
+''' <summary>J14-J18: 002's classes against the running engine (CEngine)</summary>
+<Collection("engine")>
+Public Class ClientTests
+
+    Private Const ERR_TCP_PORT As String = "no wsk process running in the user session"
+    Private ReadOnly m_v As CEngine
+
+    Public Sub New(v As CEngine)
+        m_v = v
+    End Sub
+
+    Private Shared Function fTake(q As BlockingCollection(Of String), iMs As Integer) As String
+        Dim str As String = Nothing
+        q.TryTake(str, iMs)
+        Return str
+    End Function
+
+    ''' <summary>the exception a call throws, which must be 002's CException</summary>
+    Private Shared Function fEx(f As Action) As Exception
+        Dim ex = Assert.ThrowsAny(Of Exception)(f)
+        Assert.Equal("CException", ex.GetType().Name)
+        Return ex
+    End Function
+
+    <Fact>
+    Public Sub J14_ConnGenExchangesWithTheGlobalAndTheSessionServerByIPort()
+        Dim v As New connGen With {.iPort = 10219}
+        Assert.Equal(ERR_TCP_PORT, fEx(Sub() v.exchange(gReq("local/asweb/glob/gen", "fTcpPortGet", ""))).Message)
+        v.iPort = m_v.m_iPortSess
+        Assert.Contains("bNew=""1""", v.exchange(gReq("local/asweb/sess/msg", "fNodeCreate", "<info urn=""j14.n""/>")))
+        Assert.Contains("bNew=""0""", v.exchange(gReq("local/asweb/sess/msg", "fNodeCreate", "<info urn=""j14.n""/>")))
+    End Sub
+
+    <Fact>
+    Public Sub J14_ConnGenRunsExchangesAtOnceOnThePool()
+        Dim v As New connGen
+        ' more callers than the pool's 10 connections (the rest wait for a free one), first to the
+        ' global server, then to the session server: each goes to the port of its iPort
+        Dim fBatch = Function(strNs As String, strFunc As String, strUrn As String) Enumerable.Range(0, 14).Select(
+            Function(i) Task.Run(Function() v.exchange(gReq(strNs, strFunc, String.Format("<info urn=""{0}{1}""/>", strUrn, i))))).ToArray()
+        v.iPort = 10219
+        v.iTo = 10000
+        Dim a = fBatch("local/asweb/glob/gen", "fTcpPortGet", "")
+        For Each t In a
+            Assert.Equal(ERR_TCP_PORT, Assert.Throws(Of AggregateException)(Function() t.Result).InnerException.Message)
+        Next
+        v.iPort = m_v.m_iPortSess
+        a = fBatch("local/asweb/sess/msg", "fNodeCreate", "j14.pool.n")
+        Assert.True(Task.WaitAll(a, 90000))
+        For i = 0 To a.Length - 1
+            Assert.Contains(String.Format("<node urn=""j14.pool.n{0}"" ttl=""300"" bNew=""1""/>", i), a(i).Result)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub J14_ConnGenTimesOutAfterITo()
+        Dim v As New connGen With {.iPort = m_v.m_iPortSess, .iTo = 1}
+        Assert.Equal("timeout", fEx(Sub() v.exchange(gReq("local/asweb/sess/msg", "fDump", "<info urn=""j14""/>"))).Message)
+        ' a refused connection is a CException as well
+        v.iPort = gPortFree()
+        v.iTo = 5000
+        Assert.Contains("Connection refused", fEx(Sub() v.exchange(gReq("local/asweb/sess/msg", "fDump", "<info urn=""j14""/>"))).Message)
+    End Sub
+
+    <Fact>
+    Public Sub J14_NpMapsTheConfiguredHandlersToTheirPort()
+        Dim v As New connGen
+        Assert.Equal(m_v.m_iPortDisp.ToString(), v.np("np:mitetia.example.managed"))
+        Assert.Equal("", v.np("np:none"))
+        Dim a = v.np("*").Split({"$$"}, StringSplitOptions.None)
+        Assert.Equal(2, a.Length)
+        Assert.Contains("np:mitetia.example.native$" & m_v.m_iPortDisp, a)
+    End Sub
+
+    <Fact>
+    Public Sub J17_SessionClassesAsTheyStandFailAtTheGlobalServersFTcpPortGet()
+        Assert.Equal("CException", m_v.m_vExTcpPortGet.GetType().Name)
+        Assert.Equal(ERR_TCP_PORT, m_v.m_vExTcpPortGet.Message)
+    End Sub
+
+    <Fact>
+    Public Sub J17_ConnMsgPostFromASecondObjectIsPushedToTheSubscriber()
+        Dim a As New connMsg, b As New connMsg, q As New BlockingCollection(Of String)
+        AddHandler a.push, Sub(str) q.Add(str)
+        Assert.Contains("bNew=""1""", a.wsNodeCreate("j17.n"))
+        Dim strGuidUrn = a.wsSubscribeOn("j17")
+        Dim strGuid = b.wsPost("j17.n", "hello")
+        Dim strPush = fTake(q, 10000)
+        Assert.NotNull(strPush)
+        Assert.Contains(String.Format("<info guidSubscr=""{0}"" guid=""{1}""", strGuidUrn, strGuid), strPush)
+        Assert.Contains("<![CDATA[hello]]>", strPush)
+        Assert.Contains("<subscr n=""1""/>", a.wsDump("j17"))
+        Assert.Contains(strGuidUrn, a.wsSubscribeOff(strGuidUrn))
+        Assert.Contains("<subscr n=""0""/>", a.wsDump("j17"))
+        b.wsPost("j17.n", "again")
+        Assert.Null(fTake(q, 1500))
+    End Sub
+
+    <Fact>
+    Public Sub J17_ConnMsgGetsTheServersErrorAsCException()
+        Dim a As New connMsg
+        Assert.Contains("j17.none", fEx(Sub() a.wsDump("j17.none")).Message)
+        ' the session is still usable after an error answer
+        Assert.Contains("bNew=""1""", a.wsNodeCreate("j17.err"))
+    End Sub
+
+    <Fact>
+    Public Sub J18_ConnMsgCloudGetsTheErrorOfTheServerAtIPort()
+        Dim v As New connMsgCloud With {.iPort = m_v.m_iPortSess}
+        Assert.Equal("unknown namespace " & NS & "cloud/global/msg", fEx(Sub() v.exchange(gReq("cloud/global/msg", "fSubscribeOn", ""))).Message)
+    End Sub
+
+    <Fact>
+    Public Sub J18_ConnMsgCloudRaisesPushForFPushAndTimesOut()
+        Using vSrv As New CCloudSrv(m_v.m_strPfx)
+            Dim v As New connMsgCloud With {.iPort = vSrv.m_iPort}, q As New BlockingCollection(Of String)
+            AddHandler v.push, Sub(str) q.Add(str)
+            Assert.Contains("func=""fSubscribeOn""", v.exchange(gReq("cloud/global/msg", "fSubscribeOn", "")))
+            Dim strPush = fTake(q, 10000)
+            Assert.NotNull(strPush)
+            Assert.Contains("func=""fPush""", strPush)
+            v.iTo = 500
+            Assert.Equal("timeout", fEx(Sub() v.exchange(gReq("cloud/global/msg", "fSilent", ""))).Message)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J15_ConnContExchInitQueryResetQuitAndLastError()
+        Dim v As New connContExch
+        Assert.Throws(Of Exception)(Sub() v.Init(-1))
+        Assert.Equal(-1, v.LastError())
+        Assert.Equal("invalid window handle", v.LastErrorMessage())
+        v.SessionSet("s15")
+        Assert.Equal(0, v.LastError())
+        v.Init(1)
+        Assert.Contains("<q15/>", v.Query("<q15/>"))
+        v.Reset()
+        v.Quit()
+        Assert.Equal(0, v.LastError())
+        ' the server's error, here for the context that Quit ended, is the last error
+        Assert.Equal("no object for the given guid", Assert.Throws(Of Exception)(Function() v.Query("<q15/>")).Message)
+        Assert.Equal(-1, v.LastError())
+        Assert.Equal("no object for the given guid", v.LastErrorMessage())
+        ' before an Init the query is one fContextInitQueryQuit
+        Assert.Contains("<q15b/>", New connContExch().Query("<q15b/>"))
+    End Sub
+
+    <Fact>
+    Public Sub J16_ConnContExchPkgAnswersAPostedContextQuery()
+        Dim vPkg As New connContExchPkg, vMsg As New connMsg
+        Dim q As New BlockingCollection(Of String), qRes As New BlockingCollection(Of String)
+        AddHandler vPkg.push, Sub(str) q.Add(str)
+        AddHandler vMsg.push, Sub(str) qRes.Add(str)
+        vMsg.wsNodeCreate("mitetia.exchContext.response")
+        vMsg.wsSubscribeOn("mitetia.exchContext.response")
+        vPkg.subscribe(True)
+        vMsg.wsPost("mitetia.exchContext.query", "<r guid=""g16"">what</r>")
+        Assert.Equal("what", fTake(q, 10000))
+        vPkg.responsePost("answer")
+        Dim strRes = fTake(qRes, 10000)
+        Assert.NotNull(strRes)
+        Assert.Contains("<r guid=""NA"">answer</r>", strRes)
+        vPkg.subscribe(False)
+        vMsg.wsPost("mitetia.exchContext.query", "<r>again</r>")
+        Assert.Null(fTake(q, 1500))
+    End Sub
+
+End Class
+
+Public Class CCloudSess
+    Inherits SuperWebSocket.WebSocketSession(Of CCloudSess)
+End Class
+
+''' <summary>a server of the cloud msg namespace for connMsgCloud (not part of this project): it
+''' answers each request, follows fSubscribeOn with an fPush, and leaves fSilent unanswered</summary>
+Public Class CCloudSrv
+    Implements IDisposable
+
+    Public ReadOnly m_iPort As Integer = CEngine.gPortFree()
+    Private ReadOnly m_vSrv As New SuperWebSocket.WebSocketServer(Of CCloudSess)
+
+    Public Sub New(strPfx As String)
+        m_vSrv.Setup(New SuperSocket.SocketBase.ServerConfig With {.Name = "cloud", .Port = m_iPort, .Security = "Tls", .CertificateFile = strPfx, .CertificatePassword = "t"})
+        AddHandler m_vSrv.NewMessageReceived,
+            Sub(s, str)
+                Dim d As New XmlDocument
+                d.LoadXml(str)
+                Dim strFunc = d.DocumentElement.GetAttribute("func")
+                If strFunc = "fSilent" Then Return
+                For Each f In If(strFunc = "fSubscribeOn", {strFunc, "fPush"}, {strFunc})
+                    s.SendResponse(String.Format("<res xmlns=""{0}"" version=""0.1"" id=""1"" func=""{1}""><param/></res>", d.DocumentElement.NamespaceURI, f))
+                Next
+            End Sub
+        m_vSrv.Start()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        m_vSrv.Stop()
+    End Sub
+End Class
