@@ -59,8 +59,7 @@ Module moduleExample
                                                       Return str
                                                   End Function)
 
-        ' A package answers the context queries posted on the bus (the answer is posted from this
-        ' thread: the push comes on the connection's receive thread).
+        ' A package answers the context queries posted on the bus.
         Dim vconnContExchPkg As New connContExchPkg, strQuery As String = Nothing
         AddHandler vconnContExchPkg.push, Sub(str) strQuery = str
         vconnMsgA.wsNodeCreate("mitetia.exchContext.response")

@@ -100,6 +100,10 @@ Friend Class CConnSessPkgCieExchPkg
     ''' </summary>
     Private m_strGuidSubscr As String
     Private m_vconnContExchPkg As connContExchPkg
+    ''' <summary>
+    ''' The pushes, raised in order off the receive thread (a handler may answer with responsePost).
+    ''' </summary>
+    Private m_vTaskPush As Task = Task.CompletedTask
 
     Public Sub New(vconnContExchPkg As connContExchPkg)
         MyBase.New("sessPkgCieExchPkg")
@@ -110,9 +114,9 @@ Friend Class CConnSessPkgCieExchPkg
     ' post the response of an exchange context query
     Public Sub responsePost(ByVal strResponse As String)
 
-        ' strResponse goes into the CDATA section as it is, so it must not contain "]]>".
+        ' strResponse is the text of the r element (escaped, as the engine escapes the query in its q element).
         Dim strReq As String = xmlQuery(m_strNs, "fPost", String.Format("<info urn=""mitetia.exchContext.response"" bRcvOnce=""1"" bMustExist=""1"" bBubble=""0"" tags="""" audience="""" sender=""Me""/>" & vbCrLf & _
-                                                                       "        <body><![CDATA[<r guid=""NA"">{0}</r>]]></body>", strResponse))
+                                                                       "        <body><![CDATA[<r guid=""NA"">{0}</r>]]></body>", System.Security.SecurityElement.Escape(strResponse)))
         ' The Replace adds goblVers only where xmlQuery wrote a bare "<param>" tag.
         strReq = Task.Run(Function() fReq(strReq.Replace("<param>", "<param goblVers=""0.164"">"))).Result
 
@@ -164,7 +168,8 @@ Friend Class CConnSessPkgCieExchPkg
         str = vXmlElementBody.InnerText
         vXmlDocument = New XmlDocument()
         vXmlDocument.LoadXml(str)
-        m_vconnContExchPkg.raiseEventPush(vXmlDocument.DocumentElement.InnerText)
+        Dim strText As String = vXmlDocument.DocumentElement.InnerText
+        m_vTaskPush = m_vTaskPush.ContinueWith(Sub(t) m_vconnContExchPkg.raiseEventPush(strText))
         Return True
 
     End Function    ' fPush

@@ -168,6 +168,51 @@ Public Class ClientTests
         Assert.Null(fTake(q, 1500))
     End Sub
 
+    ''' <summary>J5/J15/J16: with ContextClassTech = mitetiaAwski.Document the context goes through the bus
+    ''' to a package that answers each query from its push event (the state changes come as empty pushes)</summary>
+    ''' <summary>J5/J15/J16: with ContextClassTech = mitetiaAwski.Document (in the registry of a second session
+    ''' engine: Mono reads a key once a process) the context goes through the bus to a package that answers
+    ''' each query from its push event (the state changes come as empty pushes)</summary>
+    <Fact>
+    Public Sub J16_ConnContExchQueriesThroughTheBusAPackageThatAnswersInItsPush()
+        Dim strDir = Path.Combine(m_v.m_strDir, "bus"), strReg = Path.Combine(strDir, "registry", "LocalMachine", "software", "assurnet", "services", "as2config")
+        Directory.CreateDirectory(strReg)
+        File.WriteAllText(Path.Combine(strReg, "values.xml"), "<values><value name=""ContextClassTech"" type=""string"">mitetiaAwski.Document</value></values>")
+        For Each f In Directory.GetFiles(m_v.m_strDir)
+            File.Copy(f, Path.Combine(strDir, Path.GetFileName(f)))
+        Next
+        Dim iPort = gPortFree(), fnConfig = Path.Combine(strDir, "mitetia.webSocket.engine.exe.config")
+        File.WriteAllText(fnConfig, File.ReadAllText(fnConfig).Replace(String.Format("port=""{0}""", m_v.m_iPortSess), String.Format("port=""{0}""", iPort)))
+        Dim vInfo As New ProcessStartInfo("mono", "mitetia.webSocket.engine.exe -run -id 9 -type s -mode c") With {
+            .WorkingDirectory = strDir, .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        vInfo.EnvironmentVariables("MONO_REGISTRY_PATH") = Path.Combine(strDir, "registry")
+        Dim vFieldPort = GetType(connMsg).Assembly.GetType("mitetia.webSocket.client.CConnSess").GetField("m_gTcpPort", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        Using p = Process.Start(vInfo)
+            Try
+                Assert.Contains("started", p.StandardOutput.ReadLine())
+                vFieldPort.SetValue(Nothing, iPort)
+                Dim vPkg As New connContExchPkg, q As New BlockingCollection(Of String)
+                AddHandler vPkg.push, Sub(str)
+                                          q.Add(str)
+                                          If str <> "" Then vPkg.responsePost("<ans>" & str & "</ans>")
+                                      End Sub
+                vPkg.subscribe(True)
+                Dim v As New connContExch
+                Dim t = Task.Run(Function()
+                                     v.Init(1)
+                                     Return v.Query("<a>x</a>")
+                                 End Function)
+                Assert.True(t.Wait(30000))
+                Assert.Equal("<ans><a>x</a></ans>", t.Result)
+                Assert.Equal({"", "<a>x</a>"}, q.ToArray())
+            Finally
+                vFieldPort.SetValue(Nothing, m_v.m_iPortSess)
+                Process.Start("kill", "-TERM " & p.Id).WaitForExit()
+                If Not p.WaitForExit(15000) Then p.Kill()
+            End Try
+        End Using
+    End Sub
+
 End Class
 
 Public Class CCloudSess
