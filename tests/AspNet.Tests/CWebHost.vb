@@ -67,6 +67,13 @@ Public Class CWebHost
                 Threading.Thread.Sleep(300)
             End Try
         Loop
+        ' each page and handler once, so that their first compilation is not timed by a test
+        For Each strPath In {"ws.aspx", "ws.asmx", "wsSync.ashx", "wsAsync.ashx"}
+            Try
+                Send(strPath, Nothing)
+            Catch ex As WebException
+            End Try
+        Next
     End Sub
 
     Public Shared Function gPortFree() As Integer
