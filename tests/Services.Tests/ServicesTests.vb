@@ -156,10 +156,10 @@ Public Class SessionServerTests
     Public Sub MessagesLastTheirNodeTtlAndAPostCanRequireTheNode()
         Using v = fOpen()
             Assert.Equal("node not found r4", gs(v.fReq("fPost", fInfo("r4", "bMustExist=""1""") & "<body/>"), "a:errors/a:error/a:descr"))
-            v.fReq("fNodeCreate", fInfo("r4", "ttl=""1"""))
+            v.fReq("fNodeCreate", fInfo("r4", "ttl=""3"""))
             fPost(v, "r4", "bMustExist=""1""")
             Assert.NotNull(gs(v.fReq("fReadNext", fInfo("r4")), "a:param/a:info"))
-            Thread.Sleep(3000)
+            Thread.Sleep(5000)
             Assert.Null(gs(v.fReq("fReadNext", fInfo("r4")), "a:param/a:info"))
             Assert.Equal("0", gs(v.fReq("fDump", fInfo("r4")), "a:param/a:node/a:msgs/@n"))
         End Using
