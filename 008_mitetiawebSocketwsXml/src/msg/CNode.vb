@@ -122,6 +122,11 @@ Namespace msg
             If gfNodeCheck Is Nothing Then Throw New Exception("node not found " & strUrn)
         End Function
 
+        Private Shared Function gfMsgCheck(strGuid As String) As CMsg
+            gfMsgCheck = m_gvListCMsgAll.Find(Function(x) x.m_strGuid = strGuid)
+            If gfMsgCheck Is Nothing Then Throw New Exception("message not found " & strGuid)
+        End Function
+
 
         ''' <summary>
         ''' Subscribes a session (its pushes go there) or an in-process callback, with an optional
@@ -232,8 +237,7 @@ Namespace msg
         Public Shared Sub gWsMsgDelete(v As CWsAsWebSessMsg)
             Dim strGuid = v.m_vXmlElementInfo.GetAttribute("guid")
             SyncLock m_gObjectLock
-                Dim vCMsg = m_gvListCMsgAll.Find(Function(x) x.m_strGuid = strGuid)
-                If vCMsg Is Nothing Then Throw New Exception("message not found " & strGuid)
+                Dim vCMsg = gfMsgCheck(strGuid)
                 gMsgRemove(vCMsg)
             End SyncLock
             v.m_vStringBuilderResParam.AppendFormat("<info guid=""{0}""/>", SecurityElement.Escape(strGuid))
@@ -314,8 +318,7 @@ Namespace msg
         Public Shared Sub gWsPush(v As CWsAsWebSessMsg)
             Dim strGuid = v.m_vXmlElementInfo.GetAttribute("guid")
             SyncLock m_gObjectLock
-                Dim vCMsg = m_gvListCMsgAll.Find(Function(x) x.m_strGuid = strGuid)
-                If vCMsg Is Nothing Then Throw New Exception("message not found " & strGuid)
+                Dim vCMsg = gfMsgCheck(strGuid)
                 vCMsg.read(v, v.m_vXmlElementInfo.GetAttribute("guidSubscr"))
             End SyncLock
         End Sub
