@@ -21,11 +21,13 @@ Friend Class CAsyncResultHttpHandlerWsXml
 
     Public Overrides Sub ProcessRequest()
         ' Catching every exception here lets Process go on to mark completion and invoke the
-        ' callback.
+        ' callback. The abort of Response.End is reset too: a ThreadAbortException left standing
+        ' leaves the catch again and the callback never runs.
         Try
             CHttpHandlerSyncWsXml.ProcessRequest(m_vHttpContext, True)
         Catch ex As Exception
             Mitetia.Logging.bfLogging.Write("CAsyncResultHttpHandlerWsXml::ProcessRequest", "{e}", String.Format("EXCEPTION {0}", CMisc.gEx2Str(ex, 0)))
+            If TypeOf ex Is System.Threading.ThreadAbortException Then System.Threading.Thread.ResetAbort()
         End Try
     End Sub
 
