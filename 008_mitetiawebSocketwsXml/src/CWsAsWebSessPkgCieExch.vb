@@ -230,8 +230,6 @@ Public Class CWsAsWebSessPkgCieExch
     contextMsg = gContExchMsg()
 
     If contextMsg(0) = 1 Then
-      contextMsgPostQueryWait("query", "", strQuery)
-
       Dim subscription As String = ""
 
       Try
@@ -241,6 +239,8 @@ Public Class CWsAsWebSessPkgCieExch
                                           AddressOf cb,
                                           tcs,
                                           AddressOf fIsForMe).guidUrn
+        ' Posted once subscribed: the response node exists before a package can answer.
+        contextMsgPostQueryWait("query", "", strQuery)
         Try
           strResult = tcs.Task.Result
         Catch ex As Exception

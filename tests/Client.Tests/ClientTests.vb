@@ -168,8 +168,6 @@ Public Class ClientTests
         Assert.Null(fTake(q, 1500))
     End Sub
 
-    ''' <summary>J5/J15/J16: with ContextClassTech = mitetiaAwski.Document the context goes through the bus
-    ''' to a package that answers each query from its push event (the state changes come as empty pushes)</summary>
     ''' <summary>J5/J15/J16: with ContextClassTech = mitetiaAwski.Document (in the registry of a second session
     ''' engine: Mono reads a key once a process) the context goes through the bus to a package that answers
     ''' each query from its push event (the state changes come as empty pushes)</summary>
