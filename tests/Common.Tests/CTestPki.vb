@@ -24,7 +24,11 @@ Public Class CTestPki
     Public Sub New()
         Dim kpCa As AsymmetricCipherKeyPair = Nothing, kpOther As AsymmetricCipherKeyPair = Nothing
         m_vCa = certMake("CN=Test CA", Nothing, kpCa)
-        m_vSigner = certMake("CN=signer, O=Test", kpCa, Nothing, "CN=Test CA")
+        ' Mono's X509Store loses the private key of about one random RSA key in twenty (HasPrivateKey
+        ' False): the signer's key comes from a seeded generator, the same key every run.
+        Dim vSecureRandom = SecureRandom.GetInstance("SHA256PRNG", False)
+        vSecureRandom.SetSeed(System.Text.Encoding.ASCII.GetBytes("signer"))
+        m_vSigner = certMake("CN=signer, O=Test", kpCa, Nothing, "CN=Test CA", vSecureRandom)
         certMake("CN=Test CA", Nothing, kpOther)
         m_vSignerForged = certMake("CN=signer, O=Test", kpOther, Nothing, "CN=Test CA")
 
@@ -45,9 +49,9 @@ Public Class CTestPki
     End Sub
 
     ''' <summary>A certificate with its private key, signed by kpIssuer (self-signed when Nothing).</summary>
-    Public Shared Function certMake(strSubj As String, kpIssuer As AsymmetricCipherKeyPair, ByRef kp As AsymmetricCipherKeyPair, Optional strIssuer As String = Nothing) As X509Certificate2
+    Public Shared Function certMake(strSubj As String, kpIssuer As AsymmetricCipherKeyPair, ByRef kp As AsymmetricCipherKeyPair, Optional strIssuer As String = Nothing, Optional vSecureRandom As SecureRandom = Nothing) As X509Certificate2
         Dim vGen As New RsaKeyPairGenerator()
-        vGen.Init(New KeyGenerationParameters(New SecureRandom(), 1024))
+        vGen.Init(New KeyGenerationParameters(If(vSecureRandom, New SecureRandom()), 1024))
         kp = vGen.GenerateKeyPair()
         Dim vCertGen As New Org.BouncyCastle.X509.X509V3CertificateGenerator()
         vCertGen.SetSerialNumber(Org.BouncyCastle.Math.BigInteger.ValueOf(DateTime.Now.Ticks))
