@@ -225,7 +225,7 @@ Public Class CAuthPersist
             Me.m_strIpUrl = strIpUrl
             Me.m_strIpHelloUrl = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\WOW6432Node\Mitetia\Middleware\Server\Engine\AuthProxy", "IP_Url_ClientAuth", "")
             CGlobal.log.Write(NameOf(CAuthPersist) + "::" + NameOf(url), "", $"[{strGuid}]E wsEp=[{Me.m_strIpUrl}] helloEp=[{Me.m_strIpHelloUrl}]")
-            If (Me.m_strIpUrl = "" Or Me.m_strIpUrl = "") Then
+            If (Me.m_strIpUrl = "" Or Me.m_strIpHelloUrl = "") Then
                 Throw New Exception("some ip EPs are empty")
             End If
 

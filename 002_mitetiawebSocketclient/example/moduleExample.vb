@@ -23,6 +23,9 @@ Module moduleExample
         Dim iPortSess As Integer = If(args.Length > 0, CInt(args(0)), 10220)
         Dim vconnGen As New connGen With {.iPort = 10219, .iTo = 5000}
         say("connGen np(*)", Function() vconnGen.np("*"))
+        vconnGen.iPort = CInt(vconnGen.np("np:mitetia.example.managed"))
+        say("connGen dispatcher (np:mitetia.example.managed)", Function() vconnGen.exchange("<req xmlns=""mitetia/example/managed"" version=""0.1"" id=""1"" func=""f""><header host=""example""/><param>abc</param></req>"))
+        vconnGen.iPort = 10219
         say("connGen global fTcpPortGet", Function() vconnGen.exchange(req("local/asweb/glob/gen", "fTcpPortGet", "")))
         vconnGen.iPort = iPortSess
         say("connGen session fNodeCreate", Function() vconnGen.exchange(req("local/asweb/sess/msg", "fNodeCreate", "<info urn=""example.node""/>")))

@@ -29,9 +29,6 @@ Public Class CLoggingEnvironment
     Public m_vListbfLogging As New List(Of bfLogging)
     Public m_eS As E_S
 
-    Public Sub New()
-    End Sub
-
     Public Sub Init(vXmlNode As XmlNode)
         Dim vList As New List(Of bfLogging)
         For Each vXmlElement As XmlElement In vXmlNode.SelectNodes("LogEntry")

@@ -11,7 +11,6 @@ Imports System.Xml
 ''' </summary>
 Public Class bfLogging
     Public m_vILoggingFormat As ILoggingFormat
-    Public m_vXmlNode As XmlNode
     Public m_vCInfo As CInfo
     Public m_vStringBuilder As New StringBuilder
     Public m_strFileName As String = ""
@@ -21,7 +20,6 @@ Public Class bfLogging
     Public Sub New(vILoggingFormat As ILoggingFormat, vXmlNode As XmlNode)
         ' A writer that is its own format (004's bfLoggingXml, bfLoggingAiTrace) needs none.
         m_vILoggingFormat = If(vILoggingFormat, TryCast(Me, ILoggingFormat))
-        m_vXmlNode = vXmlNode
         Dim vXmlElement = TryCast(vXmlNode, XmlElement)
         If vXmlElement Is Nothing Then Return
         m_strLevel = vXmlElement.GetAttribute("level")

@@ -3,7 +3,7 @@ Imports System.Threading
 ''' <summary>
 ''' The engine's entry: mitetia.webSocket.engine.exe -run -id &lt;id&gt; -type &lt;g|s&gt; -mode &lt;c|s&gt;.
 ''' -mode s runs as a service (CServiceBaseMy, under mono-service); otherwise the engine runs in
-''' the console until Enter, Ctrl-C or SIGTERM.
+''' the console until Enter or Ctrl-C.
 ''' </summary>
 Module moduleMain
 
@@ -39,7 +39,7 @@ Module moduleMain
             Environment.ExitCode = 1
             Return
         End Try
-        Console.WriteLine("engine {0} type {1} started, pid {2}; stop with Enter, Ctrl-C or SIGTERM", CService.m_gId, CService.m_gType, Process.GetCurrentProcess().Id)
+        Console.WriteLine("engine {0} type {1} started, pid {2}; stop with Enter or Ctrl-C", CService.m_gId, CService.m_gType, Process.GetCurrentProcess().Id)
         waitStop()
         CService.m_gvCService.term()
         Console.WriteLine("engine {0} stopped", CService.m_gId)
@@ -74,18 +74,12 @@ Module moduleMain
                                                e.Cancel = True
                                                vEvent.Set()
                                            End Sub
-        ' Enter stops; a closed input (started in the background) leaves the signals.
+        ' Enter stops; a closed input (started in the background) leaves Ctrl-C.
         Dim t As New Thread(Sub()
                                 If Console.ReadLine() IsNot Nothing Then vEvent.Set()
                             End Sub)
         t.IsBackground = True
         t.Start()
-        Dim tSig As New Thread(Sub()
-                                   Mono.Unix.UnixSignal.WaitAny(New Mono.Unix.UnixSignal() {New Mono.Unix.UnixSignal(Mono.Unix.Native.Signum.SIGTERM)})
-                                   vEvent.Set()
-                               End Sub)
-        tSig.IsBackground = True
-        tSig.Start()
         vEvent.WaitOne()
     End Sub
 

@@ -234,13 +234,13 @@ Public Class CWsAsWebSessPkgCieExch
 
       Try
         Dim tcs As New System.Threading.Tasks.TaskCompletionSource(Of String)
-        subscription = CNode.gSubscribeOn("mitetia.exchContext.response",
+        ' Subscribed once the package's version is known (fIsForMe reads it) and before the query
+        ' is posted: the response node exists before a package can answer.
+        contextMsgPostQueryWait("query", "", strQuery, Sub() subscription = CNode.gSubscribeOn("mitetia.exchContext.response",
                                           m_vdgfCreateObject("CWebSocketSession"),
                                           AddressOf cb,
                                           tcs,
-                                          AddressOf fIsForMe).guidUrn
-        ' Posted once subscribed: the response node exists before a package can answer.
-        contextMsgPostQueryWait("query", "", strQuery)
+                                          AddressOf fIsForMe).guidUrn)
         Try
           strResult = tcs.Task.Result
         Catch ex As Exception
@@ -458,7 +458,7 @@ Public Class CWsAsWebSessPkgCieExch
   End Sub
 
 
-  Public Sub contextMsgPostQueryWait(strUrn As String, strAttr As String, strData As String)
+  Public Sub contextMsgPostQueryWait(strUrn As String, strAttr As String, strData As String, Optional dgBeforePost As Action = Nothing)
     Dim i_NodeSub As Integer
     Dim i_Try As Integer
     Dim bOk As Boolean
@@ -528,6 +528,7 @@ Public Class CWsAsWebSessPkgCieExch
     Loop
 
     If Not bOk Then Throw New Exception("no package subscription")
+    If dgBeforePost IsNot Nothing Then dgBeforePost()
 
     wsSrv = New Mitetia.Pki.Identity.Pi2.Common.CWsSrv
     Dim strMsg As String

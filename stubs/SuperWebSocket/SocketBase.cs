@@ -3,7 +3,7 @@
 // Own code written from the callers in 005, 007 and 008.
 namespace SuperSocket.SocketBase {
 
-    public enum CloseReason { Unknown, ServerShutdown, ClientClosing, ServerClosing, ApplicationError, SocketError, TimeOut, ProtocolError, InternalError }
+    public enum CloseReason { ServerShutdown, ClientClosing, ServerClosing, SocketError, TimeOut }
 
     /// <summary>One configured server: where it listens and the options its code reads.</summary>
     public class ServerConfig {

@@ -1,5 +1,5 @@
 // Stand-in for the SuperSocket.SocketEngine part of the SuperSocket server package (not served):
-// reads the servers that a configuration file names and starts / stops them.
+// reads the servers that a configuration file names and stops them (005 starts each).
 // Own code written from the callers in 005 (CService).
 //
 // Shape read (any root; the first superSocket element of the document):
@@ -58,19 +58,6 @@ namespace SuperSocket.SocketEngine {
                 var vIAppServer = (IAppServer)System.Activator.CreateInstance(t);
                 vIAppServer.Setup(c);
                 AppServers.Add(vIAppServer);
-            }
-        }
-
-        /// <summary>Starts every server; stops those already started when one fails, then throws.</summary>
-        public void Start() {
-            for (int i = 0; i < AppServers.Count; i++) {
-                try {
-                    AppServers[i].Start();
-                }
-                catch {
-                    for (int j = i - 1; j >= 0; j--) AppServers[j].Stop();
-                    throw;
-                }
             }
         }
 

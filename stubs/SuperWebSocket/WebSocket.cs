@@ -154,15 +154,17 @@ namespace SuperWebSocket {
             m_vCProtocol.send(message);
         }
 
-        public void Close() { Close(CloseReason.ServerClosing); }
+        /// <summary>The application's close: SessionClosed comes later, on a pool thread, not within this call.</summary>
+        public void Close() { Close(CloseReason.ServerClosing, false); }
 
         /// <summary>Sends the close frame and drops the connection; SessionClosed fires once.</summary>
-        public void Close(CloseReason reason) {
+        internal void Close(CloseReason reason, bool bReportHere = true) {
             if (System.Threading.Interlocked.Exchange(ref m_iClosed, 1) != 0) return;
             m_bOpen = false;
             try { if (reason != CloseReason.SocketError) m_vCProtocol.close(); } catch (Exception) { }
             try { m_vTcpClient.Close(); } catch (Exception) { }
-            m_vServer.sessionClosed((TSession)this, reason);
+            if (bReportHere) m_vServer.sessionClosed((TSession)this, reason);
+            else System.Threading.ThreadPool.QueueUserWorkItem(o => m_vServer.sessionClosed((TSession)this, reason));
         }
     }
 

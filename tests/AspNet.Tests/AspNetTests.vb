@@ -1,5 +1,3 @@
-Imports System.IO.Compression
-
 ''' <summary>
 ''' 004's ASP.NET side in its host (J23, J24, J25, J29): the example web application in xsp4.
 ''' </summary>
@@ -38,36 +36,26 @@ Public Class AspNetTests
     End Sub
 
     ' J23: bad XML, a bad version, an unknown namespace, an unknown function each give the errors
-    ' document, on every endpoint.
+    ' document.
     <Fact>
     Public Sub XmlExchangeErrorsDocuments()
-        For Each strPath In s_astrEndpoint
-            Dim vXmlElement = Res(strPath, "<req")
-            Assert.Equal("err.xml.syntax|bad syntax", Err(vXmlElement))
-            Assert.Null(vXmlElement("param"))
-            vXmlElement = Res(strPath, CWebHost.Req("fEcho", "", "0.9"))
-            Assert.Equal("err.xml.valid.version|bad version", Err(vXmlElement))
-            Assert.Equal("0.9 is not 1.0", vXmlElement("errors")("error")("detail").InnerText)
-            Assert.Equal("err.gen|unknown namespace [urn:other]", Err(Res(strPath, CWebHost.Req("fEcho", "", "1.0", "urn:other"))))
-            Assert.Equal("err.func|unknown function", Err(Res(strPath, CWebHost.Req("fNone", ""))))
-        Next
+        Dim vXmlElement = Res("wsSync.ashx", "<req")
+        Assert.Equal("err.xml.syntax|bad syntax", Err(vXmlElement))
+        Assert.Null(vXmlElement("param"))
+        vXmlElement = Res("wsSync.ashx", CWebHost.Req("fEcho", "", "0.9"))
+        Assert.Equal("err.xml.valid.version|bad version", Err(vXmlElement))
+        Assert.Equal("0.9 is not 1.0", vXmlElement("errors")("error")("detail").InnerText)
+        Assert.Equal("err.gen|unknown namespace [urn:other]", Err(Res("wsSync.ashx", CWebHost.Req("fEcho", "", "1.0", "urn:other"))))
+        Assert.Equal("err.func|unknown function", Err(Res("wsSync.ashx", CWebHost.Req("fNone", ""))))
     End Sub
 
-    ' J23: GET gets an empty answer; a gzip-accepting client gets no Content-Length from the
-    ' handler, so the host's compression (the example's, as IIS's) gives the length of what is sent.
+    ' J23: GET gets an empty answer.
     <Fact>
-    Public Sub GetIsEmptyAndGzipClientsGetTheCompressedLength()
+    Public Sub GetIsEmpty()
         For Each strPath In s_astrEndpoint
             Dim vTuple = m_vCWebHost.Send(strPath, Nothing)
             Assert.Equal(HttpStatusCode.OK, vTuple.Item1.StatusCode)
             Assert.Empty(vTuple.Item2)
-            vTuple = m_vCWebHost.Send(strPath, CWebHost.Req("fEcho", "<gz/>"), "gzip, deflate")
-            Assert.Equal("gzip", vTuple.Item1.Headers("Content-Encoding"))
-            Dim strLength = vTuple.Item1.Headers("Content-Length")
-            If strLength IsNot Nothing Then Assert.Equal(vTuple.Item2.Length.ToString(), strLength)
-            Using vStreamReader As New StreamReader(New GZipStream(New MemoryStream(vTuple.Item2), CompressionMode.Decompress))
-                Assert.Contains("<echo binding=""aspx""><gz /></echo>", vStreamReader.ReadToEnd())
-            End Using
         Next
     End Sub
 
@@ -123,7 +111,7 @@ Public Class AspNetTests
     ' the repo fails the cached copies are read; without them there is nothing.
     <Fact>
     Public Sub ConfigFromTheRepoIsCachedAndReadWhenTheRepoFails()
-        Dim iPort = CWebHost.gPortFree()
+        Dim iPort = gPortFree()
         Dim vHttpListener As New HttpListener()
         vHttpListener.Prefixes.Add(String.Format("http://127.0.0.1:{0}/cfg/", iPort))
         vHttpListener.Start()

@@ -15,7 +15,7 @@ Public Class CIpResponder
     Private m_vHttpListener As New HttpListener()
 
     Public Sub New()
-        m_strUrl = String.Format("http://127.0.0.1:{0}/ip/", CWebHost.gPortFree())
+        m_strUrl = String.Format("http://127.0.0.1:{0}/ip/", gPortFree())
         m_vHttpListener.Prefixes.Add(m_strUrl)
         m_vHttpListener.Start()
         Dim vThread As New Threading.Thread(AddressOf Serve) With {.IsBackground = True}

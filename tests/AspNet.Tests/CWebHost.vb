@@ -1,6 +1,5 @@
 Imports System.Diagnostics
 Imports System.IO.Compression
-Imports System.Net.Sockets
 
 ''' <summary>
 ''' The example web application (004_MitetiaPkiIdentityPi2Common/example/web, its bin built by
@@ -76,13 +75,6 @@ Public Class CWebHost
         Next
     End Sub
 
-    Public Shared Function gPortFree() As Integer
-        Dim vTcpListener As New TcpListener(IPAddress.Loopback, 0)
-        vTcpListener.Start()
-        gPortFree = CType(vTcpListener.LocalEndpoint, IPEndPoint).Port
-        vTcpListener.Stop()
-    End Function
-
     Private Sub Start(ByVal strFile As String, ByVal strArgs As String, ByVal vStringBuilder As StringBuilder)
         Dim vProcessStartInfo As New ProcessStartInfo(strFile, strArgs) With {.UseShellExecute = False,
             .RedirectStandardOutput = True, .RedirectStandardError = True, .WorkingDirectory = m_strRun}
@@ -119,10 +111,9 @@ Public Class CWebHost
     End Sub
 
     ''' <summary>One request (GET when strBody is Nothing): the answer and its body's bytes as sent.</summary>
-    Public Function Send(ByVal strPath As String, ByVal strBody As String, Optional ByVal strAcceptEncoding As String = Nothing) As Tuple(Of HttpWebResponse, Byte())
+    Public Function Send(ByVal strPath As String, ByVal strBody As String) As Tuple(Of HttpWebResponse, Byte())
         Dim vHttpWebRequest = DirectCast(WebRequest.Create(m_strUrl & strPath), HttpWebRequest)
         vHttpWebRequest.Timeout = 60000
-        If strAcceptEncoding IsNot Nothing Then vHttpWebRequest.Headers("Accept-Encoding") = strAcceptEncoding
         If strBody IsNot Nothing Then
             vHttpWebRequest.Method = "POST"
             vHttpWebRequest.ContentType = "text/xml;charset=utf-8"

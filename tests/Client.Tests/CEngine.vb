@@ -1,32 +1,22 @@
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Reflection
 
 ''' <summary>
 ''' The engine as the README starts it (two processes, -type g and -type s) from a copy of its
 ''' folder: the global server keeps 10219 (002's CConnGlob calls it), the session server and the
-''' dispatcher move to free ports; the 008 servers get TLS with a certificate made here (openssl)
+''' dispatcher move to free ports; the servers get their TLS certificate made here (openssl)
 ''' and trusted in Mono's user store for the run. fnConfig is set in a registry under the copy
-''' (MONO_REGISTRY_PATH). Then, as the README says, the session classes' first call fails at
-''' fTcpPortGet, and the session server's port is put into CConnSess's shared port by reflection.
+''' (MONO_REGISTRY_PATH). Then, as the README says, the session server's port is put into
+''' CConnSess's shared port by reflection (fTcpPortGet cannot give it under Mono).
 ''' </summary>
 Public Class CEngine
     Implements IDisposable
 
     Public Const NS As String = "http://www.mitetia.com/pki/identity/pi2/"
-    Public ReadOnly m_strDir As String = Path.Combine(Path.GetTempPath(), "client_" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly m_vCEngineDir As New CEngineDir
+    Public ReadOnly m_strDir As String = m_vCEngineDir.m_strDir
     Public ReadOnly m_strPfx As String = Path.Combine(m_strDir, "engine.pfx")
     Public m_iPortSess, m_iPortDisp As Integer
-    Public m_vExTcpPortGet As Exception
-    Private ReadOnly m_vListProcess As New List(Of Process)
     Private m_strTrust As String
-
-    Public Shared Function gPortFree() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        gPortFree = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-    End Function
 
     Public Shared Function gReq(strNs As String, strFunc As String, strParam As String) As String
         Return String.Format("<req xmlns=""{0}{1}"" version=""0.1"" id=""1"" func=""{2}"" dt=""{3:yyyy-MM-ddTHH:mm:ssZ}""><header host=""t""/><param>{4}</param></req>",
@@ -43,10 +33,6 @@ Public Class CEngine
     End Function
 
     Public Sub New()
-        Directory.CreateDirectory(m_strDir)
-        For Each f In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
-            File.Copy(f, Path.Combine(m_strDir, Path.GetFileName(f)))
-        Next
         ' the certificate for 127.0.0.1 (-legacy: Mono reads no AES/PBKDF2 pfx), trusted where btls looks
         fRun("openssl", "req -x509 -newkey rsa:2048 -nodes -keyout engine.key -out engine.pem -days 2 -subj /CN=127.0.0.1 -addext subjectAltName=IP:127.0.0.1")
         fRun("openssl", "pkcs12 -export -legacy -out engine.pfx -inkey engine.key -in engine.pem -passout pass:t")
@@ -59,9 +45,8 @@ Public Class CEngine
         m_strTrust = Path.Combine(strTrustDir, strHash & "." & i)
         File.Copy(Path.Combine(m_strDir, "engine.pem"), m_strTrust)
 
-        Dim fnConfig = Path.Combine(m_strDir, "mitetia.webSocket.engine.exe.config")
         Dim vXmlDocument As New XmlDocument
-        vXmlDocument.Load(fnConfig)
+        vXmlDocument.Load(m_vCEngineDir.fnConfig)
         Dim strPortDisp As String = Nothing
         For Each e As XmlElement In vXmlDocument.SelectNodes("//superSocket/servers/server")
             If e.GetAttribute("serverType").Contains("dispatcher") Then strPortDisp = e.GetAttribute("port")
@@ -69,65 +54,28 @@ Public Class CEngine
                 m_iPortSess = gPortFree()
                 e.SetAttribute("port", m_iPortSess.ToString())
             End If
-            If e.HasAttribute("type") Then
-                e.SetAttribute("security", "Tls")
-                For Each c As XmlNode In e.SelectNodes("certificate")
-                    e.RemoveChild(c)
-                Next
-                Dim vCert = DirectCast(e.PrependChild(vXmlDocument.CreateElement("certificate")), XmlElement)
-                vCert.SetAttribute("filePath", m_strPfx)
-                vCert.SetAttribute("password", "t")
-            End If
+            For Each c As XmlElement In e.SelectNodes("certificate")
+                c.SetAttribute("filePath", m_strPfx)
+                c.SetAttribute("password", "t")
+            Next
         Next
         m_iPortDisp = gPortFree()
-        File.WriteAllText(fnConfig, vXmlDocument.OuterXml.Replace(strPortDisp, m_iPortDisp.ToString()).
-            Replace("/var/tmp/mitetia/", m_strDir & "/").Replace("%ENV_HOME%/mitetia/", m_strDir & "/"))
+        m_vCEngineDir.configEdit(Function(str) vXmlDocument.OuterXml.Replace(strPortDisp, m_iPortDisp.ToString()).Replace("%ENV_HOME%/mitetia/", m_strDir & "/"))
 
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(m_strDir, "registry"))
-        Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\Software\mitetia\middleware\server\webSocket", "fnConfig", fnConfig)
+        Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\Software\mitetia\middleware\server\webSocket", "fnConfig", m_vCEngineDir.fnConfig)
 
-        For Each strType In {"g", "s"}
-            Dim vInfo As New ProcessStartInfo("mono", "mitetia.webSocket.engine.exe -run -id 8 -type " & strType & " -mode c") With {
-                .WorkingDirectory = m_strDir, .UseShellExecute = False,
-                .RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True}
-            vInfo.EnvironmentVariables("MONO_IOMAP") = "all"
-            Dim p = Process.Start(vInfo)
-            m_vListProcess.Add(p)
-            Dim strLine = p.StandardOutput.ReadLine()
-            If strLine Is Nothing OrElse Not strLine.Contains("started") Then Throw New Exception("engine start: " & strLine & p.StandardError.ReadToEnd())
-        Next
-
-        ' the session classes as they stand: their port comes from fTcpPortGet, which Mono cannot answer
-        Try
-            Call New connMsg().wsDump("x")
-        Catch ex As Exception
-            m_vExTcpPortGet = ex
-        End Try
+        m_vCEngineDir.fStart("g")
+        m_vCEngineDir.fStart("s")
         ' for the run only: the session server's port into CConnSess's shared port
         GetType(connMsg).Assembly.GetType("mitetia.webSocket.client.CConnSess").
             GetField("m_gTcpPort", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, m_iPortSess)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        For Each p In m_vListProcess
-            Try
-                Process.Start("kill", "-TERM " & p.Id).WaitForExit()
-                If Not p.WaitForExit(15000) Then p.Kill()
-            Catch
-            End Try
-        Next
-        ' the client's sessions log their close before the folder goes
-        Thread.Sleep(1000)
         CConn.gTerm()
         If m_strTrust IsNot Nothing Then File.Delete(m_strTrust)
-        For i = 1 To 3
-            Try
-                Directory.Delete(m_strDir, True)
-                Exit For
-            Catch
-                Thread.Sleep(1000)
-            End Try
-        Next
+        m_vCEngineDir.Dispose()
     End Sub
 End Class
 

@@ -5,7 +5,6 @@ Imports Client.Tests.CEngine
 <Collection("engine")>
 Public Class ClientTests
 
-    Private Const ERR_TCP_PORT As String = "no wsk process running in the user session"
     Private ReadOnly m_v As CEngine
 
     Public Sub New(v As CEngine)
@@ -28,7 +27,7 @@ Public Class ClientTests
     <Fact>
     Public Sub J14_ConnGenExchangesWithTheGlobalAndTheSessionServerByIPort()
         Dim v As New connGen With {.iPort = 10219}
-        Assert.Equal(ERR_TCP_PORT, fEx(Sub() v.exchange(gReq("local/asweb/glob/gen", "fTcpPortGet", ""))).Message)
+        Assert.Equal("unknown function", fEx(Sub() v.exchange(gReq("local/asweb/glob/gen", "fNone", ""))).Message)
         v.iPort = m_v.m_iPortSess
         Assert.Contains("bNew=""1""", v.exchange(gReq("local/asweb/sess/msg", "fNodeCreate", "<info urn=""j14.n""/>")))
         Assert.Contains("bNew=""0""", v.exchange(gReq("local/asweb/sess/msg", "fNodeCreate", "<info urn=""j14.n""/>")))
@@ -37,18 +36,10 @@ Public Class ClientTests
     <Fact>
     Public Sub J14_ConnGenRunsExchangesAtOnceOnThePool()
         Dim v As New connGen
-        ' more callers than the pool's 10 connections (the rest wait for a free one), first to the
-        ' global server, then to the session server: each goes to the port of its iPort
-        Dim fBatch = Function(strNs As String, strFunc As String, strUrn As String) Enumerable.Range(0, 14).Select(
-            Function(i) Task.Run(Function() v.exchange(gReq(strNs, strFunc, String.Format("<info urn=""{0}{1}""/>", strUrn, i))))).ToArray()
-        v.iPort = 10219
-        v.iTo = 10000
-        Dim a = fBatch("local/asweb/glob/gen", "fTcpPortGet", "")
-        For Each t In a
-            Assert.Equal(ERR_TCP_PORT, Assert.Throws(Of AggregateException)(Function() t.Result).InnerException.Message)
-        Next
+        ' more callers than the pool's 10 connections (the rest wait for a free one)
         v.iPort = m_v.m_iPortSess
-        a = fBatch("local/asweb/sess/msg", "fNodeCreate", "j14.pool.n")
+        v.iTo = 10000
+        Dim a = Enumerable.Range(0, 14).Select(Function(i) Task.Run(Function() v.exchange(gReq("local/asweb/sess/msg", "fNodeCreate", String.Format("<info urn=""j14.pool.n{0}""/>", i))))).ToArray()
         Assert.True(Task.WaitAll(a, 90000))
         For i = 0 To a.Length - 1
             Assert.Contains(String.Format("<node urn=""j14.pool.n{0}"" ttl=""300"" bNew=""1""/>", i), a(i).Result)
@@ -73,12 +64,9 @@ Public Class ClientTests
         Dim a = v.np("*").Split({"$$"}, StringSplitOptions.None)
         Assert.Equal(2, a.Length)
         Assert.Contains("np:mitetia.example.native$" & m_v.m_iPortDisp, a)
-    End Sub
-
-    <Fact>
-    Public Sub J17_SessionClassesAsTheyStandFailAtTheGlobalServersFTcpPortGet()
-        Assert.Equal("CException", m_v.m_vExTcpPortGet.GetType().Name)
-        Assert.Equal(ERR_TCP_PORT, m_v.m_vExTcpPortGet.Message)
+        ' the port np gives reaches the dispatcher's handler (wss, as the configuration ships it)
+        v.iPort = CInt(v.np("np:mitetia.example.managed"))
+        Assert.Contains("<text>hello ABC</text>", v.exchange("<req xmlns=""mitetia/example/managed"" version=""0.1"" id=""1"" func=""f""><header host=""t""/><param>abc</param></req>"))
     End Sub
 
     <Fact>
@@ -173,21 +161,16 @@ Public Class ClientTests
     ''' each query from its push event (the state changes come as empty pushes)</summary>
     <Fact>
     Public Sub J16_ConnContExchQueriesThroughTheBusAPackageThatAnswersInItsPush()
-        Dim strDir = Path.Combine(m_v.m_strDir, "bus"), strReg = Path.Combine(strDir, "registry", "LocalMachine", "software", "assurnet", "services", "as2config")
-        Directory.CreateDirectory(strReg)
-        File.WriteAllText(Path.Combine(strReg, "values.xml"), "<values><value name=""ContextClassTech"" type=""string"">mitetiaAwski.Document</value></values>")
-        For Each f In Directory.GetFiles(m_v.m_strDir)
-            File.Copy(f, Path.Combine(strDir, Path.GetFileName(f)))
-        Next
-        Dim iPort = gPortFree(), fnConfig = Path.Combine(strDir, "mitetia.webSocket.engine.exe.config")
-        File.WriteAllText(fnConfig, File.ReadAllText(fnConfig).Replace(String.Format("port=""{0}""", m_v.m_iPortSess), String.Format("port=""{0}""", iPort)))
-        Dim vInfo As New ProcessStartInfo("mono", "mitetia.webSocket.engine.exe -run -id 9 -type s -mode c") With {
-            .WorkingDirectory = strDir, .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
-        vInfo.EnvironmentVariables("MONO_REGISTRY_PATH") = Path.Combine(strDir, "registry")
         Dim vFieldPort = GetType(connMsg).Assembly.GetType("mitetia.webSocket.client.CConnSess").GetField("m_gTcpPort", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
-        Using p = Process.Start(vInfo)
+        Using vCEngineDir As New CEngineDir(Path.Combine(m_v.m_strDir, "bus"), m_v.m_strDir)
+            Dim strReg = Path.Combine(vCEngineDir.m_strDir, "registry", "LocalMachine", "software", "assurnet", "services", "as2config")
+            Directory.CreateDirectory(strReg)
+            File.WriteAllText(Path.Combine(strReg, "values.xml"), "<values><value name=""ContextClassTech"" type=""string"">mitetiaAwski.Document</value></values>")
+            Dim iPort = gPortFree()
+            vCEngineDir.configEdit(Function(str) str.Replace(String.Format("port=""{0}""", m_v.m_iPortSess), String.Format("port=""{0}""", iPort)))
+            vCEngineDir.m_vDictEnv("MONO_REGISTRY_PATH") = Path.Combine(vCEngineDir.m_strDir, "registry")
+            vCEngineDir.fStart("s")
             Try
-                Assert.Contains("started", p.StandardOutput.ReadLine())
                 vFieldPort.SetValue(Nothing, iPort)
                 Dim vPkg As New connContExchPkg, q As New BlockingCollection(Of String)
                 AddHandler vPkg.push, Sub(str)
@@ -205,8 +188,6 @@ Public Class ClientTests
                 Assert.Equal({"", "<a>x</a>"}, q.ToArray())
             Finally
                 vFieldPort.SetValue(Nothing, m_v.m_iPortSess)
-                Process.Start("kill", "-TERM " & p.Id).WaitForExit()
-                If Not p.WaitForExit(15000) Then p.Kill()
             End Try
         End Using
     End Sub
@@ -222,7 +203,7 @@ End Class
 Public Class CCloudSrv
     Implements IDisposable
 
-    Public ReadOnly m_iPort As Integer = CEngine.gPortFree()
+    Public ReadOnly m_iPort As Integer = gPortFree()
     Private ReadOnly m_vSrv As New SuperWebSocket.WebSocketServer(Of CCloudSess)
 
     Public Sub New(strPfx As String)

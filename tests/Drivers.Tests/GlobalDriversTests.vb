@@ -12,8 +12,8 @@ Public Class BusContextTests
 
 	''' <summary>a package session: notes what is pushed to it and answers the queries, raw when old, when
 	''' new as an r element tagged with another guid first, then with the query's</summary>
-	Private Function fPkg(strGoblVers As String, bNew As Boolean, vQueue As ConcurrentQueue(Of String)) As CWs
-		Dim p As New CWs(m_vCEngine.m_iPortSess)
+	Private Function fPkg(strGoblVers As String, bNew As Boolean, vQueue As ConcurrentQueue(Of String)) As CWsClient
+		Dim p As New CWsClient(m_vCEngine.m_iPortSess)
 		Dim strAttr = String.Format(" goblVers=""{0}""", strGoblVers)
 		p.fReq("sess/msg", "fSubscribeOn", "<info urn=""mitetia.exchContext.query"" bBubbledMsg=""0"" who=""me""/>", strAttr)
 		Dim post = Sub(str As String) p.fReq("sess/msg", "fPost", "<info urn=""mitetia.exchContext.response"" bRcvOnce=""1"" bBubble=""0"" sender=""Me""/><body><![CDATA[" & str & "]]></body>", strAttr)
@@ -41,7 +41,7 @@ Public Class BusContextTests
 	Public Sub J5_ContextThroughTheBusToOldAndNewPackages()
 		m_vCEngine.regSet("HKEY_LOCAL_MACHINE\SOFTWARE\assurnet\Services\As2Config", "ContextClassTech", "mitetiaAwski.Document")
 		m_vCEngine.fStart("s")
-		Using c As New CWs(m_vCEngine.m_iPortSess)
+		Using c As New CWsClient(m_vCEngine.m_iPortSess)
 			Assert.Equal("1", c.fGet(CTX, "fContextConfig", "<info/>", "a:param/a:info/@bGoblins"))
 
 			' a package below version 85 gets the raw queries only
@@ -61,10 +61,12 @@ Public Class BusContextTests
 			Using p = fPkg("0.164", True, q)
 				Dim strGuid = c.fGet(CTX, "fContextStateInit", "<query guidSess=""S1""/>", "a:param/a:response/@guid")
 				Assert.Equal("ans:hello", c.fGet(CTX, "fContextStateQuery", fQ(strGuid, "hello"), "a:param/a:response"))
+				' the other guid's answer left in the node is not taken by the next query
+				Assert.Equal("ans:again", c.fGet(CTX, "fContextStateQuery", fQ(strGuid, "again"), "a:param/a:response"))
 				c.fReq(CTX, "fContextReset", fQ(strGuid))
 				c.fReq(CTX, "fContextStateQuit", fQ(strGuid))
-				Assert.True(gfWait(Function() q.Count = 4, 10000))
-				Assert.Equal({"init"" guid=""{0}"" guidSess=""S1"">", "query"" guid=""{0}"">hello", "reset"" guid=""{0}"">", "quit"" guid=""{0}"">"}.Select(
+				Assert.True(gfWait(Function() q.Count = 5, 10000))
+				Assert.Equal({"init"" guid=""{0}"" guidSess=""S1"">", "query"" guid=""{0}"">hello", "query"" guid=""{0}"">again", "reset"" guid=""{0}"">", "quit"" guid=""{0}"">"}.Select(
 							 Function(x) String.Format("<q urn=""" & x & "</q>", strGuid)), q.ToArray())
 			End Using
 		End Using
@@ -126,7 +128,7 @@ Public Class InstallTests
 			   "<ins c=""cp"" src=""$SRC\manifest.xml"" dst=""$AWSYS\com\m.xml""/><ins c=""del"" src=""$AWSYS\com\m.xml""/></inss>")
 		m_vCEngine.fStart("g")
 		m_vCEngine.fStart("s")
-		Using g As New CWs(m_vCEngine.m_iPortGlob), s As New CWs(m_vCEngine.m_iPortSess)
+		Using g As New CWsClient(m_vCEngine.m_iPortGlob), s As New CWsClient(m_vCEngine.m_iPortSess)
 			Assert.Equal("bGoblins empty", g.fErr(INSTALL, "fPkgSwitch", "<info progId=""pkg.Ctx""/>"))
 			Assert.Null(g.fErr(INSTALL, "fPkgSwitch", "<info progId=""pkg.Ctx"" bGoblins=""1"" browser=""b.exe"" url=""http://127.0.0.1:9/launch""/>"))
 			' Mono writes the registry file a few seconds later; the session engine reads it then

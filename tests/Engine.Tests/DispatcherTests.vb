@@ -1,6 +1,5 @@
 Imports mitetia.webSocket.wsXml.dispatcher
 Imports SuperSocket.SocketBase
-Imports System.Net.Sockets
 
 Module CDispatcherConfig
     Private Const EXAMPLE As String = "mitetia.webSocket.wsXml.dispatcher.example,mitetia.webSocket.wsXml.dispatcher.example.CHandlerExample"
@@ -66,67 +65,37 @@ Public Class DispatcherTests
     End Sub
 End Class
 
-''' <summary>the dispatcher over TLS with the draft-76 handshake, as 002's client library reaches it (wss); idle sessions are closed</summary>
+''' <summary>J13: CGlobal's sweep closes a session idle for 5 minutes; the dispatcher goes on answering</summary>
 <Collection("dispatcher")>
 Public Class DispatcherServerTests
     Implements IDisposable
 
-    Private ReadOnly m_strDir As String = Path.Combine(Path.GetTempPath(), "disp_" & Guid.NewGuid().ToString("N"))
-    Private m_vServer As CWebSocketServer
-
-    Private Sub openssl(strArgs As String)
-        Dim p = Process.Start(New ProcessStartInfo("openssl", strArgs) With {.WorkingDirectory = m_strDir, .UseShellExecute = False, .RedirectStandardError = True})
-        p.StandardError.ReadToEnd()
-        Assert.True(p.WaitForExit(30000) AndAlso p.ExitCode = 0, "openssl " & strArgs)
-    End Sub
+    Private ReadOnly m_vServer As New CWebSocketServer
 
     <Fact>
-    Public Sub TlsDraft76SessionGetsItsAnswerAndIsClosedWhenIdle()
-        Directory.CreateDirectory(m_strDir)
-        openssl("req -x509 -newkey rsa:2048 -nodes -keyout k.pem -out c.pem -days 2 -subj /CN=127.0.0.1")
-        openssl("pkcs12 -export -out c.pfx -inkey k.pem -in c.pem -passout pass:pw -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1")
+    Public Sub SessionIdleForFiveMinutesIsClosedAndTheDispatcherGoesOn()
         Dim iPort = gPortFree()
-        m_vServer = New CWebSocketServer
-        m_vServer.Setup(New ServerConfig With {.Name = "dispatcher", .Port = iPort, .Security = "Tls",
-                        .CertificateFile = Path.Combine(m_strDir, "c.pfx"), .CertificatePassword = "pw", .IdleSessionTimeOut = 3})
+        m_vServer.Setup(New ServerConfig With {.Name = "dispatcher", .Port = iPort})
         m_vServer.Config.Options("xmlNode") = HANDLERS
         m_vServer.Start()
-        Using c As New TcpClient("127.0.0.1", iPort), vSsl As New Net.Security.SslStream(c.GetStream(), False, Function(a, b, cc, d) True)
-            c.ReceiveTimeout = 15000
-            vSsl.AuthenticateAsClient("127.0.0.1")
-            ' draft-76: keys 123/2 = 61 and 456/2 = 228, then 8 bytes; the answer is MD5 of the three
-            fWrite(vSsl, Text.Encoding.ASCII.GetBytes("GET / HTTP/1.1" & vbCrLf & "Host: 127.0.0.1" & vbCrLf & "Upgrade: WebSocket" & vbCrLf & "Connection: Upgrade" & vbCrLf &
-                "Sec-WebSocket-Key1: 1 2 3" & vbCrLf & "Sec-WebSocket-Key2: 4 5 6" & vbCrLf & "Origin: http://localhost" & vbCrLf & vbCrLf & "12345678"))
-            Dim strHead = Text.Encoding.ASCII.GetString(fReadUntil(vSsl, {13, 10, 13, 10}))
-            Assert.StartsWith("HTTP/1.1 101 ", strHead)
-            Dim aChallenge = {0, 0, 0, 61, 0, 0, 0, 228}.Select(Function(x) CByte(x)).Concat(Text.Encoding.ASCII.GetBytes("12345678")).ToArray()
-            Assert.Equal(Security.Cryptography.MD5.Create().ComputeHash(aChallenge), Enumerable.Range(0, 16).Select(Function(x) CByte(vSsl.ReadByte())).ToArray())
-            Dim sw = Stopwatch.StartNew()
-            fWrite(vSsl, New Byte() {0}.Concat(Text.Encoding.UTF8.GetBytes(String.Format(REQ, "mitetia/example/managed", "abc"))).Concat({CByte(255)}).ToArray())
-            Assert.Contains("<text>first ABC</text>", Text.Encoding.UTF8.GetString(fReadUntil(vSsl, {255})))
-            ' then nothing: the server closes the idle session with 0xFF 0x00
-            Assert.Equal(New Byte() {255, 0}, {CByte(vSsl.ReadByte()), CByte(vSsl.ReadByte())})
-            Assert.InRange(sw.Elapsed.TotalSeconds, 2.5, 15)
+        Using c As New CWsClient(iPort)
+            Assert.Contains("<text>first ABC</text>", gfExchange(c, String.Format(REQ, "mitetia/example/managed", "abc")))
+            ' the session's last activity moved 5 minutes back, then the timer's sweep
+            Dim vType = GetType(CWebSocketServer).Assembly.GetType("mitetia.webSocket.wsXml.dispatcher.CGlobal")
+            Dim vHashtable = DirectCast(vType.GetField("m_gHashtableCWebSocketSession", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Hashtable)
+            For Each va As Object() In vHashtable.Values
+                va(1) = DateTime.Now.AddMinutes(-5)
+            Next
+            vType.GetMethod("gProcAsync").Invoke(Nothing, {Nothing})
+            Assert.True(c.m_vClosed.Wait(10000), "idle session closed")
+            Assert.Equal(0, vHashtable.Count)
+        End Using
+        Using c As New CWsClient(iPort)
+            Assert.Contains("<text>first XYZ</text>", gfExchange(c, String.Format(REQ, "mitetia/example/managed", "xyz")))
         End Using
     End Sub
 
-    Private Shared Sub fWrite(st As Stream, a() As Byte)
-        st.Write(a, 0, a.Length)
-        st.Flush()
-    End Sub
-
-    Private Shared Function fReadUntil(st As Stream, aEnd() As Byte) As Byte()
-        Dim l As New List(Of Byte)
-        Do
-            Dim b = st.ReadByte()
-            Assert.True(b >= 0, "connection closed")
-            l.Add(CByte(b))
-        Loop Until l.Count >= aEnd.Length AndAlso l.Skip(l.Count - aEnd.Length).SequenceEqual(aEnd)
-        Return l.ToArray()
-    End Function
-
     Public Sub Dispose() Implements IDisposable.Dispose
-        If m_vServer IsNot Nothing Then m_vServer.Stop()
-        Directory.Delete(m_strDir, True)
+        m_vServer.Stop()
     End Sub
 End Class

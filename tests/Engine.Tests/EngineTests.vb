@@ -7,11 +7,12 @@ Imports System.Net.Sockets
 Module CTest
     Public Const REQ As String = "<?xml version=""1.0"" encoding=""utf-8"" ?><req xmlns=""{0}"" version=""0.1"" id=""1"" func=""fTest""><header host=""h""/><param>{1}</param></req>"
 
-    Public Function gPortFree() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        gPortFree = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
+    ''' <summary>one request and its answer</summary>
+    Public Function gfExchange(v As CWsClient, str As String) As String
+        v.send(str)
+        Dim r = v.fRes(10000)
+        Assert.True(r IsNot Nothing, "answer within 10 s")
+        Return r.OuterXml
     End Function
 End Module
 
@@ -19,47 +20,31 @@ End Module
 Public Class EngineProgramTests
     Implements IDisposable
 
-    Private ReadOnly m_strDir As String = Path.Combine(Path.GetTempPath(), "engine_" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly m_vCEngineDir As New CEngineDir
     Private m_vProcess As Process
     Private m_iPort As Integer
 
-    ''' <summary>a copy of the engine's folder whose configuration listens on a free port and logs here</summary>
-    Private Function fStart(strType As String) As String
-        Directory.CreateDirectory(m_strDir)
-        For Each f In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
-            File.Copy(f, Path.Combine(m_strDir, Path.GetFileName(f)))
-        Next
+    ''' <summary>the engine in its folder's copy, every server on a free port (TLS off), the dispatcher's is the one the tests call</summary>
+    Private Sub start(strType As String)
         m_iPort = gPortFree()
-        Dim fnConfig = Path.Combine(m_strDir, "mitetia.webSocket.engine.exe.config")
-        ' every server on a free port; the dispatcher's (10230) is the one the tests call
-        Dim strConfig = Text.RegularExpressions.Regex.Replace(File.ReadAllText(fnConfig), "port=""(?!10230)\d+""", Function(m) String.Format("port=""{0}""", gPortFree()))
-        File.WriteAllText(fnConfig, strConfig.Replace("10230", m_iPort.ToString()).Replace("/var/tmp/mitetia/", m_strDir & "/").Replace("security=""Tls""", "security=""None"""))
-        Dim vInfo As New ProcessStartInfo("mono", String.Format("mitetia.webSocket.engine.exe -run -id 7 -type {0} -mode c", strType)) With {
-            .WorkingDirectory = m_strDir, .UseShellExecute = False,
-            .RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        vInfo.EnvironmentVariables("MONO_IOMAP") = "all"
-        m_vProcess = Process.Start(vInfo)
-        Dim strLine = m_vProcess.StandardOutput.ReadLine()
-        If strLine Is Nothing OrElse Not strLine.Contains("started") Then Assert.Fail("engine start: " & strLine & m_vProcess.StandardError.ReadToEnd())
-        Return String.Format("ws://127.0.0.1:{0}/", m_iPort)
-    End Function
+        m_vCEngineDir.configEdit(Function(str) Text.RegularExpressions.Regex.Replace(str, "port=""(?!10230)\d+""", Function(m) String.Format("port=""{0}""", gPortFree())).
+            Replace("10230", m_iPort.ToString()).Replace("security=""Tls""", "security=""None"""))
+        m_vProcess = m_vCEngineDir.fStart(strType)
+    End Sub
 
     Private Function fStop() As String
-        ' stopped as a service manager does it, by SIGTERM
-        Process.Start("kill", "-TERM " & m_vProcess.Id).WaitForExit()
-        Assert.True(m_vProcess.WaitForExit(20000), "engine stops on SIGTERM")
-        Return m_vProcess.StandardOutput.ReadToEnd() & m_vProcess.StandardError.ReadToEnd() &
-            String.Join("", Directory.GetFiles(m_strDir, "engine*.log").Select(Function(f) File.ReadAllText(f)))
+        Assert.True(CEngineDir.gfStop(m_vProcess), "engine stops on Enter")
+        Return m_vProcess.StandardOutput.ReadToEnd() & m_vProcess.StandardError.ReadToEnd() & String.Join("", Directory.GetFiles(m_vCEngineDir.m_strDir, "engine*.log").Select(Function(f) File.ReadAllText(f)))
     End Function
 
     <Fact>
-    Public Sub EngineDispatchesToItsHandlersOverBothHandshakesAndTermsThemOnStop()
-        Dim strUri = fStart("g")
-        Using v = CWsClient.gOpenHybi00(strUri)
-            Assert.Contains("<text>hello ABC</text><n>1</n>", v.fExchange(String.Format(REQ, "mitetia/example/managed", "abc")))
-            Assert.Contains("<descr>unknown namespace mitetia/none</descr>", v.fExchange(String.Format(REQ, "mitetia/none", "")))
+    Public Sub EngineDispatchesToItsHandlersAndTermsThemOnStop()
+        start("g")
+        Using v As New CWsClient(m_iPort)
+            Assert.Contains("<text>hello ABC</text><n>1</n>", gfExchange(v, String.Format(REQ, "mitetia/example/managed", "abc")))
+            Assert.Contains("<descr>unknown namespace mitetia/none</descr>", gfExchange(v, String.Format(REQ, "mitetia/none", "")))
+            Assert.Contains("&lt;cba&gt;marap&lt;", gfExchange(v, String.Format(REQ, "mitetia/example/native", "abc")))
         End Using
-        Assert.Contains("&lt;cba&gt;marap&lt;", CWsClient.gExchangeRfc6455(strUri, String.Format(REQ, "mitetia/example/native", "abc")))
         Dim strOut = fStop()
         Assert.Contains("engine 7 stopped", strOut)
         Assert.Contains("CHandlerExample::term|served 1", strOut)
@@ -69,7 +54,7 @@ Public Class EngineProgramTests
 
     <Fact>
     Public Sub EngineOfTheOtherTypeLeavesTheDispatcherUnstarted()
-        fStart("s")
+        start("s")
         Using c As New TcpClient
             Assert.ThrowsAny(Of SocketException)(Sub() c.Connect(IPAddress.Loopback, m_iPort))
         End Using
@@ -77,10 +62,6 @@ Public Class EngineProgramTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If m_vProcess IsNot Nothing AndAlso Not m_vProcess.HasExited Then m_vProcess.Kill()
-        Try
-            Directory.Delete(m_strDir, True)
-        Catch
-        End Try
+        m_vCEngineDir.Dispose()
     End Sub
 End Class

@@ -1,5 +1,3 @@
-Imports Services.Tests.CWsc
-
 ''' <summary>J4, J11, J12 and the rules of the message bus, on the session server</summary>
 <Collection("sess")>
 Public Class SessionServerTests
@@ -10,21 +8,23 @@ Public Class SessionServerTests
         m_vCSessSrv = v
     End Sub
 
-    Private Function fOpen() As CWsc
-        Return gOpenRfc6455(m_vCSessSrv.m_iPort)
+    Private Const MSG As String = "sess/msg"
+
+    Private Function fOpen() As CWsClient
+        Return New CWsClient(m_vCSessSrv.m_iPort)
     End Function
 
     Private Shared Function fInfo(strUrn As String, Optional strMore As String = "") As String
         Return String.Format("<info urn=""{0}"" {1}/>", strUrn, strMore)
     End Function
 
-    Private Shared Function fPost(v As CWsc, strUrn As String, strMore As String, Optional strBody As String = "b") As Integer
-        Dim r = v.fReq("fPost", fInfo(strUrn, strMore) & "<body><![CDATA[" & strBody & "]]></body>")
+    Private Shared Function fPost(v As CWsClient, strUrn As String, strMore As String, Optional strBody As String = "b") As Integer
+        Dim r = v.fReq(MSG, "fPost", fInfo(strUrn, strMore) & "<body><![CDATA[" & strBody & "]]></body>")
         Return CInt(gs(r, "a:param/a:info/@nPush"))
     End Function
 
     ''' <summary>the guids of the subscriptions the messages pushed within iMs went to</summary>
-    Private Shared Function fPushed(v As CWsc, iMs As Integer) As List(Of String)
+    Private Shared Function fPushed(v As CWsClient, iMs As Integer) As List(Of String)
         Dim l As New List(Of String), r As XmlElement = v.fPush(iMs)
         Do While r IsNot Nothing
             l.Add(gs(r, "a:param/a:info/@guidSubscr"))
@@ -34,11 +34,11 @@ Public Class SessionServerTests
     End Function
 
     <Fact>
-    Public Sub J4_NodePostPushReadDeleteOverBothHandshakes()
-        Using a = gOpenDraft76(m_vCSessSrv.m_iPort), b = fOpen()
-            Assert.Equal("1", gs(a.fReq("fNodeCreate", fInfo("j4.n", "ttl=""60""")), "a:param/a:node/@bNew"))
-            Dim strSubscr = gs(b.fReq("fSubscribeOn", fInfo("j4", "who=""bob""")), "a:param/a:info/@guidUrn")
-            Dim r = a.fReq("fPost", fInfo("j4.n", "tags=""t"" sender=""a""") & "<body><![CDATA[hello <b>]]></body>")
+    Public Sub J4_NodePostPushReadDelete()
+        Using a = fOpen(), b = fOpen()
+            Assert.Equal("1", gs(a.fReq(MSG, "fNodeCreate", fInfo("j4.n", "ttl=""60""")), "a:param/a:node/@bNew"))
+            Dim strSubscr = gs(b.fReq(MSG, "fSubscribeOn", fInfo("j4", "who=""bob""")), "a:param/a:info/@guidUrn")
+            Dim r = a.fReq(MSG, "fPost", fInfo("j4.n", "tags=""t"" sender=""a""") & "<body><![CDATA[hello <b>]]></body>")
             Dim strGuid = gs(r, "a:param/a:info/@guid")
             Assert.Equal("1", gs(r, "a:param/a:info/@nPush"))
 
@@ -46,42 +46,42 @@ Public Class SessionServerTests
             Assert.NotNull(p)
             Assert.Equal({strSubscr, strGuid, "j4.n", "hello <b>"},
                          {gs(p, "a:param/a:info/@guidSubscr"), gs(p, "a:param/a:info/@guid"), gs(p, "a:param/a:node/@urn"), gs(p, "a:param/a:body")})
-            Assert.Equal(strGuid, gs(a.fReq("fReadNext", fInfo("j4.n")), "a:param/a:info/@guid"))
-            r = a.fReq("fDump", fInfo("j4"))
+            Assert.Equal(strGuid, gs(a.fReq(MSG, "fReadNext", fInfo("j4.n")), "a:param/a:info/@guid"))
+            r = a.fReq(MSG, "fDump", fInfo("j4"))
             Assert.Equal({"1", "1"}, {gs(r, "a:param/a:node/a:subscr/@n"), gs(r, "a:param/a:node/a:node/a:msgs/@n")})
 
-            a.fReq("fMsgDelete", String.Format("<info guid=""{0}""/>", strGuid))
-            Assert.Null(gs(a.fReq("fReadNext", fInfo("j4.n")), "a:param/a:info"))
-            Assert.Equal("message not found " & strGuid, gs(a.fReq("fMsgDelete", String.Format("<info guid=""{0}""/>", strGuid)), "a:errors/a:error/a:descr"))
+            a.fReq(MSG, "fMsgDelete", String.Format("<info guid=""{0}""/>", strGuid))
+            Assert.Null(gs(a.fReq(MSG, "fReadNext", fInfo("j4.n")), "a:param/a:info"))
+            Assert.Equal("message not found " & strGuid, gs(a.fReq(MSG, "fMsgDelete", String.Format("<info guid=""{0}""/>", strGuid)), "a:errors/a:error/a:descr"))
 
-            b.fReq("fSubscribeOff", String.Format("<info guidUrn=""{0}""/>", strSubscr))
-            Assert.Equal("0", gs(a.fReq("fDump", fInfo("j4")), "a:param/a:node/a:subscr/@n"))
-            Assert.Equal("subscription not found " & strSubscr, gs(b.fReq("fSubscribeOff", String.Format("<info guidUrn=""{0}""/>", strSubscr)), "a:errors/a:error/a:descr"))
+            b.fReq(MSG, "fSubscribeOff", String.Format("<info guidUrn=""{0}""/>", strSubscr))
+            Assert.Equal("0", gs(a.fReq(MSG, "fDump", fInfo("j4")), "a:param/a:node/a:subscr/@n"))
+            Assert.Equal("subscription not found " & strSubscr, gs(b.fReq(MSG, "fSubscribeOff", String.Format("<info guidUrn=""{0}""/>", strSubscr)), "a:errors/a:error/a:descr"))
             Assert.Equal(0, fPost(a, "j4.n", ""))
 
             ' closing the second session drops its subscription
-            b.fReq("fSubscribeOn", fInfo("j4"))
-            Assert.Equal("1", gs(a.fReq("fDump", fInfo("j4")), "a:param/a:node/a:subscr/@n"))
+            b.fReq(MSG, "fSubscribeOn", fInfo("j4"))
+            Assert.Equal("1", gs(a.fReq(MSG, "fDump", fInfo("j4")), "a:param/a:node/a:subscr/@n"))
             b.Dispose()
-            Assert.True(b.m_vClosed.IsSet)
+            Assert.True(b.m_vClosed.Wait(5000))
             Dim strN As String = Nothing
             For i = 1 To 50
-                strN = gs(a.fReq("fDump", fInfo("j4")), "a:param/a:node/a:subscr/@n")
+                strN = gs(a.fReq(MSG, "fDump", fInfo("j4")), "a:param/a:node/a:subscr/@n")
                 If strN = "0" Then Exit For
                 Thread.Sleep(100)
             Next
             Assert.Equal("0", strN)
 
-            a.fReq("fNodeDelete", fInfo("j4"))
-            Assert.Equal("node not found j4.n", gs(a.fReq("fReadNext", fInfo("j4.n")), "a:errors/a:error/a:descr"))
-            Assert.Equal("the root node cannot be deleted", gs(a.fReq("fNodeDelete", fInfo("")), "a:errors/a:error/a:descr"))
+            a.fReq(MSG, "fNodeDelete", fInfo("j4"))
+            Assert.Equal("node not found j4.n", gs(a.fReq(MSG, "fReadNext", fInfo("j4.n")), "a:errors/a:error/a:descr"))
+            Assert.Equal("the root node cannot be deleted", gs(a.fReq(MSG, "fNodeDelete", fInfo("")), "a:errors/a:error/a:descr"))
         End Using
     End Sub
 
     <Fact>
     Public Sub J11_MobOrderAnswersItsErrorAndTimeoutIdleClosesTheIdleSession()
         Using v = fOpen()
-            Dim r = v.fReq("fMobOrder", "<info/>", "http://www.mitetia.com/pki/identity/pi2/local/asweb/sess/mgtCred", " timeoutIdle=""1""")
+            Dim r = v.fReq("sess/mgtCred", "fMobOrder", "<info/>", " timeoutIdle=""1""")
             Assert.Equal("no longer supported", gs(r, "a:errors/a:error/a:descr"))
             Assert.False(v.m_vClosed.IsSet)
             Assert.True(v.m_vClosed.Wait(5000), "closed after 1 s idle")
@@ -90,15 +90,15 @@ Public Class SessionServerTests
 
     <Fact>
     Public Sub J12_RefusedOriginIsClosedAndSeenOriginsArePublished()
-        Using v = gOpenDraft76(m_vCSessSrv.m_iPort, "http://refused.example")
+        Using v As New CWsClient(m_vCSessSrv.m_iPort, "http://refused.example")
             Assert.True(v.m_vClosed.Wait(5000), "refused Origin closed")
         End Using
         ' every Origin seen is counted once in what is published: "_$<origin>;<n>;<last seen>$"; a
         ' publication empties the counts after its post, so the second session waits for the first's
         Dim n = 0, str As String = Nothing
         For i = 1 To 2
-            Using v = gOpenDraft76(m_vCSessSrv.m_iPort, "http://count.example")
-                Assert.NotNull(gs(v.fReq("fDump", fInfo("")), "a:param/a:node"))
+            Using v As New CWsClient(m_vCSessSrv.m_iPort, "http://count.example")
+                Assert.NotNull(gs(v.fReq(MSG, "fDump", fInfo("")), "a:param/a:node"))
             End Using
             Do While n < i AndAlso m_vCSessSrv.m_vQueuePub.TryTake(str, If(i = 1, 3000, 10000))
                 Dim m = Text.RegularExpressions.Regex.Match(str, "^/pub/\?info=[^_]+_0(_\$[^$]*\$)*?_\$http://count\.example;(\d+);")
@@ -112,9 +112,9 @@ Public Class SessionServerTests
     <Fact>
     Public Sub BubbledMessagesReachOnlyTheParentSubscriptionsThatTakeThem()
         Using v = fOpen()
-            Dim strParent = gs(v.fReq("fSubscribeOn", fInfo("r1")), "a:param/a:info/@guidUrn")
-            v.fReq("fSubscribeOn", fInfo("r1", "bBubbledMsg=""0"""))
-            Dim strChild = gs(v.fReq("fSubscribeOn", fInfo("r1.c")), "a:param/a:info/@guidUrn")
+            Dim strParent = gs(v.fReq(MSG, "fSubscribeOn", fInfo("r1")), "a:param/a:info/@guidUrn")
+            v.fReq(MSG, "fSubscribeOn", fInfo("r1", "bBubbledMsg=""0"""))
+            Dim strChild = gs(v.fReq(MSG, "fSubscribeOn", fInfo("r1.c")), "a:param/a:info/@guidUrn")
             Assert.Equal(2, fPost(v, "r1.c", ""))
             Assert.Equal({strChild, strParent}.OrderBy(Function(x) x), fPushed(v, 5000).OrderBy(Function(x) x))
             Assert.Equal(1, fPost(v, "r1.c", "bBubble=""0"""))
@@ -125,8 +125,8 @@ Public Class SessionServerTests
     <Fact>
     Public Sub FilterMatchesInTheTagsAndAudienceNamesWhoGetsIt()
         Using v = fOpen()
-            Dim strFilter = gs(v.fReq("fSubscribeOn", fInfo("r2", "filterTag=""ab""")), "a:param/a:info/@guidUrn")
-            Dim strWho = gs(v.fReq("fSubscribeOn", fInfo("r2", "who=""bob""")), "a:param/a:info/@guidUrn")
+            Dim strFilter = gs(v.fReq(MSG, "fSubscribeOn", fInfo("r2", "filterTag=""ab""")), "a:param/a:info/@guidUrn")
+            Dim strWho = gs(v.fReq(MSG, "fSubscribeOn", fInfo("r2", "who=""bob""")), "a:param/a:info/@guidUrn")
             Assert.Equal(2, fPost(v, "r2", "tags=""xabc"""))
             Assert.Equal(1, fPost(v, "r2", "tags=""xyz"""))
             Assert.Equal(2, fPost(v, "r2", "tags=""ab"" audience=""carl,bob"""))
@@ -141,11 +141,11 @@ Public Class SessionServerTests
     Public Sub ReceiveOnceMessageGoesToOneSubscriberAndWaitsForTheFirst()
         Using a = fOpen(), b = fOpen()
             Assert.Equal(0, fPost(a, "r3", "bRcvOnce=""1""", "first"))
-            a.fReq("fSubscribeOn", fInfo("r3"))
+            a.fReq(MSG, "fSubscribeOn", fInfo("r3"))
             Assert.Equal("first", gs(a.fPush(5000), "a:param/a:body"))
-            Assert.Null(gs(a.fReq("fReadNext", fInfo("r3")), "a:param/a:info"))
+            Assert.Null(gs(a.fReq(MSG, "fReadNext", fInfo("r3")), "a:param/a:info"))
 
-            b.fReq("fSubscribeOn", fInfo("r3"))
+            b.fReq(MSG, "fSubscribeOn", fInfo("r3"))
             Assert.Equal(1, fPost(a, "r3", "bRcvOnce=""1"""))
             Assert.Equal(1, fPushed(a, 2000).Count + fPushed(b, 100).Count)
             Assert.Equal(2, fPost(a, "r3", ""))
@@ -155,13 +155,13 @@ Public Class SessionServerTests
     <Fact>
     Public Sub MessagesLastTheirNodeTtlAndAPostCanRequireTheNode()
         Using v = fOpen()
-            Assert.Equal("node not found r4", gs(v.fReq("fPost", fInfo("r4", "bMustExist=""1""") & "<body/>"), "a:errors/a:error/a:descr"))
-            v.fReq("fNodeCreate", fInfo("r4", "ttl=""3"""))
+            Assert.Equal("node not found r4", gs(v.fReq(MSG, "fPost", fInfo("r4", "bMustExist=""1""") & "<body/>"), "a:errors/a:error/a:descr"))
+            v.fReq(MSG, "fNodeCreate", fInfo("r4", "ttl=""3"""))
             fPost(v, "r4", "bMustExist=""1""")
-            Assert.NotNull(gs(v.fReq("fReadNext", fInfo("r4")), "a:param/a:info"))
+            Assert.NotNull(gs(v.fReq(MSG, "fReadNext", fInfo("r4")), "a:param/a:info"))
             Thread.Sleep(5000)
-            Assert.Null(gs(v.fReq("fReadNext", fInfo("r4")), "a:param/a:info"))
-            Assert.Equal("0", gs(v.fReq("fDump", fInfo("r4")), "a:param/a:node/a:msgs/@n"))
+            Assert.Null(gs(v.fReq(MSG, "fReadNext", fInfo("r4")), "a:param/a:info"))
+            Assert.Equal("0", gs(v.fReq(MSG, "fDump", fInfo("r4")), "a:param/a:node/a:msgs/@n"))
         End Using
     End Sub
 End Class
@@ -171,39 +171,22 @@ End Class
 Public Class GlobalServerTests
     Implements IDisposable
 
-    Private ReadOnly m_strDir As String = Path.Combine(Path.GetTempPath(), "services_" & Guid.NewGuid().ToString("N"))
-    Private m_vProcess As Process
+    Private ReadOnly m_vCEngineDir As New CEngineDir
 
     <Fact>
     Public Sub J2_TcpPortGetAnswersOnTheGlobalServer()
-        Directory.CreateDirectory(m_strDir)
-        For Each f In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
-            File.Copy(f, Path.Combine(m_strDir, Path.GetFileName(f)))
-        Next
         Dim iPort = gPortFree()
-        Dim fnConfig = Path.Combine(m_strDir, "mitetia.webSocket.engine.exe.config")
-        File.WriteAllText(fnConfig, File.ReadAllText(fnConfig).Replace("10219", iPort.ToString()).Replace("10230", gPortFree().ToString()).Replace("/var/tmp/mitetia/", m_strDir & "/").Replace("security=""Tls""", "security=""None"""))
-        Dim vInfo As New ProcessStartInfo("mono", "mitetia.webSocket.engine.exe -run -id 8 -type g -mode c") With {
-            .WorkingDirectory = m_strDir, .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
-        vInfo.EnvironmentVariables("MONO_IOMAP") = "all"
-        m_vProcess = Process.Start(vInfo)
-        Assert.Contains("started", m_vProcess.StandardOutput.ReadLine())
-
-        Using v = gOpenRfc6455(iPort)
+        m_vCEngineDir.configEdit(Function(str) str.Replace("10219", iPort.ToString()).Replace("10230", gPortFree().ToString()).Replace("security=""Tls""", "security=""None"""))
+        Dim p = m_vCEngineDir.fStart("g")
+        Using v As New CWsClient(iPort)
             ' Mono shows session 0 for every process, so no engine of the caller's session is found
-            Dim r = v.fReq("fTcpPortGet", "", "http://www.mitetia.com/pki/identity/pi2/local/asweb/glob/gen")
-            Assert.Equal("no wsk process running in the user session", gs(r, "a:errors/a:error/a:descr"))
-            Assert.Equal("unknown function", gs(v.fReq("fNone", "", "http://www.mitetia.com/pki/identity/pi2/local/asweb/glob/gen"), "a:errors/a:error/a:descr"))
+            Assert.Equal("no wsk process running in the user session", v.fErr("glob/gen", "fTcpPortGet", ""))
+            Assert.Equal("unknown function", v.fErr("glob/gen", "fNone", ""))
         End Using
-        m_vProcess.StandardInput.WriteLine()
-        Assert.True(m_vProcess.WaitForExit(20000), "engine stops on Enter")
+        Assert.True(CEngineDir.gfStop(p), "engine stops on Enter")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If m_vProcess IsNot Nothing AndAlso Not m_vProcess.HasExited Then m_vProcess.Kill()
-        Try
-            Directory.Delete(m_strDir, True)
-        Catch
-        End Try
+        m_vCEngineDir.Dispose()
     End Sub
 End Class
