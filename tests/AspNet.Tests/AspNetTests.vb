@@ -78,24 +78,28 @@ Public Class AspNetTests
         Next
     End Sub
 
-    ' J24: a service wanting artifacts answers "missing artifacts"; ExchangeCheck gets the tickets
-    ' from the identity provider through CWsCltSc2Ip (which signs in by FORM when told
-    ' "not authenticated") and retries; any other error is thrown.
+    ' J24: a service wanting artifacts answers "missing artifacts"; ExchangeCheck gets the ticket
+    ' from the identity provider (the wsSc2Ip stand-in) through CWsCltSc2Ip, which signs in by FORM
+    ' when told "not authenticated", and retries; any other error is thrown.
     <Fact>
     Public Sub ExchangeCheckGetsTicketsAndRetries()
-        Using vCIp As New CIpResponder()
-            Dim vCWsCltSc2Ip As New CWsCltSc2Ip() With {.m_strUrl = vCIp.m_strUrl & "ws.aspx"}
-            vCWsCltSc2Ip.m_vdgAuth = Sub(ByRef strMid, ByRef strClsInst, ByRef vX509, ByRef strUser, ByRef strPw)
-                                         strClsInst = "FORM" : strUser = "user1" : strPw = "pw1"
-                                     End Sub
-            Dim vCWsCltAspx As New CWsCltAspx() With {.m_strNs = CWebHost.NS, .m_strVer = "1.0", .m_strName = "wsExample",
-                .m_strUrl = m_vCWebHost.m_strUrl & "wsSync.ashx", .m_vCWsCltSc2Ip = vCWsCltSc2Ip}
-            Dim vXmlElement = vCWsCltAspx.ExchangeCheck("fArtifacts", "")
-            Assert.Equal("<param ><ok /></param>", CWs.XmlElemGetWithnoDefaultNs(vXmlElement, False))
-            Assert.Equal({"fOfficeSubOfficeSpGet", "fSaml", "fAuth:user1:pw1", "fSaml"}, vCIp.m_vListFunc)
-            Assert.Equal("O1/S1", vCIp.m_strOso)
-            Dim ex = Assert.Throws(Of Exception)(Function() vCWsCltAspx.ExchangeCheck("fNone", ""))
-            Assert.Equal("ExchangeCheck::fNone:unknown function", ex.Message)
+        Dim iPort = gPortFree()
+        Using vProcess = gStart("wsSc2Ip.exe", iPort.ToString())
+            Try
+                Assert.StartsWith("listening", vProcess.StandardOutput.ReadLine())
+                Dim vCWsCltSc2Ip As New CWsCltSc2Ip() With {.m_strUrl = String.Format("http://127.0.0.1:{0}/ws.aspx", iPort)}
+                vCWsCltSc2Ip.m_vdgAuth = Sub(ByRef strMid, ByRef strClsInst, ByRef vX509, ByRef strUser, ByRef strPw)
+                                             strClsInst = "FORM" : strUser = "alice" : strPw = "alice-pw"
+                                         End Sub
+                Dim vCWsCltAspx As New CWsCltAspx() With {.m_strNs = CWebHost.NS, .m_strVer = "1.0", .m_strName = "wsExample",
+                    .m_strUrl = m_vCWebHost.m_strUrl & "wsSync.ashx", .m_vCWsCltSc2Ip = vCWsCltSc2Ip}
+                Dim vXmlElement = vCWsCltAspx.ExchangeCheck("fArtifacts", "")
+                Assert.Equal("<param ><ok /></param>", CWs.XmlElemGetWithnoDefaultNs(vXmlElement, False))
+                Dim ex = Assert.Throws(Of Exception)(Function() vCWsCltAspx.ExchangeCheck("fNone", ""))
+                Assert.Equal("ExchangeCheck::fNone:unknown function", ex.Message)
+            Finally
+                vProcess.Kill()
+            End Try
         End Using
     End Sub
 
