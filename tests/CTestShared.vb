@@ -18,6 +18,11 @@ Public Module CTestShared
         Return If(n Is Nothing, Nothing, n.InnerText)
     End Function
 
+    ''' <summary>the description of the first error of a res, Nothing if none</summary>
+    Public Function gErr(v As XmlElement) As String
+        Return gs(v, "a:errors/a:error/a:descr")
+    End Function
+
     ''' <summary>waits up to iMs for a condition</summary>
     Public Function gfWait(f As Func(Of Boolean), iMs As Integer) As Boolean
         Dim sw = Diagnostics.Stopwatch.StartNew()
@@ -182,7 +187,7 @@ Public Class CWsClient
     End Function
 
     Public Function fErr(strNs As String, strFunc As String, strParam As String) As String
-        Return gs(fReq(strNs, strFunc, strParam), "a:errors/a:error/a:descr")
+        Return gErr(fReq(strNs, strFunc, strParam))
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -16,6 +16,8 @@ Public Class CEngine
     Public ReadOnly m_strDir As String = m_vCEngineDir.m_strDir
     Public ReadOnly m_strPfx As String = Path.Combine(m_strDir, "engine.pfx")
     Public m_iPortSess, m_iPortDisp As Integer
+    ''' <summary>CConnSess's shared port of the session server</summary>
+    Public Shared ReadOnly m_gvFieldTcpPort As FieldInfo = GetType(connMsg).Assembly.GetType("mitetia.webSocket.client.CConnSess").GetField("m_gTcpPort", BindingFlags.NonPublic Or BindingFlags.Static)
     Private m_strTrust As String
 
     Public Shared Function gReq(strNs As String, strFunc As String, strParam As String) As String
@@ -68,8 +70,7 @@ Public Class CEngine
         m_vCEngineDir.fStart("g")
         m_vCEngineDir.fStart("s")
         ' for the run only: the session server's port into CConnSess's shared port
-        GetType(connMsg).Assembly.GetType("mitetia.webSocket.client.CConnSess").
-            GetField("m_gTcpPort", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, m_iPortSess)
+        m_gvFieldTcpPort.SetValue(Nothing, m_iPortSess)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

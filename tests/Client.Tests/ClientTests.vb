@@ -161,7 +161,6 @@ Public Class ClientTests
     ''' each query from its push event (the state changes come as empty pushes)</summary>
     <Fact>
     Public Sub J16_ConnContExchQueriesThroughTheBusAPackageThatAnswersInItsPush()
-        Dim vFieldPort = GetType(connMsg).Assembly.GetType("mitetia.webSocket.client.CConnSess").GetField("m_gTcpPort", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
         Using vCEngineDir As New CEngineDir(Path.Combine(m_v.m_strDir, "bus"), m_v.m_strDir)
             Dim strReg = Path.Combine(vCEngineDir.m_strDir, "registry", "LocalMachine", "software", "assurnet", "services", "as2config")
             Directory.CreateDirectory(strReg)
@@ -171,7 +170,7 @@ Public Class ClientTests
             vCEngineDir.m_vDictEnv("MONO_REGISTRY_PATH") = Path.Combine(vCEngineDir.m_strDir, "registry")
             vCEngineDir.fStart("s")
             Try
-                vFieldPort.SetValue(Nothing, iPort)
+                m_gvFieldTcpPort.SetValue(Nothing, iPort)
                 Dim vPkg As New connContExchPkg, q As New BlockingCollection(Of String)
                 AddHandler vPkg.push, Sub(str)
                                           q.Add(str)
@@ -187,7 +186,7 @@ Public Class ClientTests
                 Assert.Equal("<ans><a>x</a></ans>", t.Result)
                 Assert.Equal({"", "<a>x</a>"}, q.ToArray())
             Finally
-                vFieldPort.SetValue(Nothing, m_v.m_iPortSess)
+                m_gvFieldTcpPort.SetValue(Nothing, m_v.m_iPortSess)
             End Try
         End Using
     End Sub

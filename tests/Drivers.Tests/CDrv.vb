@@ -1,10 +1,4 @@
 Public Module CDrv
-	Public Const NS As String = "http://www.mitetia.com/pki/identity/pi2/local/asweb/"
-
-	Public Function gErr(v As XmlElement) As String
-		Return gs(v, "a:errors/a:error/a:descr")
-	End Function
-
 	Public Function fQ(strGuid As String, Optional strText As String = "") As String
 		Return String.Format("<query guid=""{0}"">{1}</query>", strGuid, strText)
 	End Function

@@ -52,11 +52,11 @@ Public Class SessionServerTests
 
             a.fReq(MSG, "fMsgDelete", String.Format("<info guid=""{0}""/>", strGuid))
             Assert.Null(gs(a.fReq(MSG, "fReadNext", fInfo("j4.n")), "a:param/a:info"))
-            Assert.Equal("message not found " & strGuid, gs(a.fReq(MSG, "fMsgDelete", String.Format("<info guid=""{0}""/>", strGuid)), "a:errors/a:error/a:descr"))
+            Assert.Equal("message not found " & strGuid, a.fErr(MSG, "fMsgDelete", String.Format("<info guid=""{0}""/>", strGuid)))
 
             b.fReq(MSG, "fSubscribeOff", String.Format("<info guidUrn=""{0}""/>", strSubscr))
             Assert.Equal("0", gs(a.fReq(MSG, "fDump", fInfo("j4")), "a:param/a:node/a:subscr/@n"))
-            Assert.Equal("subscription not found " & strSubscr, gs(b.fReq(MSG, "fSubscribeOff", String.Format("<info guidUrn=""{0}""/>", strSubscr)), "a:errors/a:error/a:descr"))
+            Assert.Equal("subscription not found " & strSubscr, b.fErr(MSG, "fSubscribeOff", String.Format("<info guidUrn=""{0}""/>", strSubscr)))
             Assert.Equal(0, fPost(a, "j4.n", ""))
 
             ' closing the second session drops its subscription
@@ -73,8 +73,8 @@ Public Class SessionServerTests
             Assert.Equal("0", strN)
 
             a.fReq(MSG, "fNodeDelete", fInfo("j4"))
-            Assert.Equal("node not found j4.n", gs(a.fReq(MSG, "fReadNext", fInfo("j4.n")), "a:errors/a:error/a:descr"))
-            Assert.Equal("the root node cannot be deleted", gs(a.fReq(MSG, "fNodeDelete", fInfo("")), "a:errors/a:error/a:descr"))
+            Assert.Equal("node not found j4.n", a.fErr(MSG, "fReadNext", fInfo("j4.n")))
+            Assert.Equal("the root node cannot be deleted", a.fErr(MSG, "fNodeDelete", fInfo("")))
         End Using
     End Sub
 
@@ -82,7 +82,7 @@ Public Class SessionServerTests
     Public Sub J11_MobOrderAnswersItsErrorAndTimeoutIdleClosesTheIdleSession()
         Using v = fOpen()
             Dim r = v.fReq("sess/mgtCred", "fMobOrder", "<info/>", " timeoutIdle=""1""")
-            Assert.Equal("no longer supported", gs(r, "a:errors/a:error/a:descr"))
+            Assert.Equal("no longer supported", gErr(r))
             Assert.False(v.m_vClosed.IsSet)
             Assert.True(v.m_vClosed.Wait(5000), "closed after 1 s idle")
         End Using
@@ -155,7 +155,7 @@ Public Class SessionServerTests
     <Fact>
     Public Sub MessagesLastTheirNodeTtlAndAPostCanRequireTheNode()
         Using v = fOpen()
-            Assert.Equal("node not found r4", gs(v.fReq(MSG, "fPost", fInfo("r4", "bMustExist=""1""") & "<body/>"), "a:errors/a:error/a:descr"))
+            Assert.Equal("node not found r4", v.fErr(MSG, "fPost", fInfo("r4", "bMustExist=""1""") & "<body/>"))
             v.fReq(MSG, "fNodeCreate", fInfo("r4", "ttl=""3"""))
             fPost(v, "r4", "bMustExist=""1""")
             Assert.NotNull(gs(v.fReq(MSG, "fReadNext", fInfo("r4")), "a:param/a:info"))
