@@ -39,10 +39,22 @@ Public Class ClientTests
         ' more callers than the pool's 10 connections (the rest wait for a free one)
         v.iPort = m_v.m_iPortSess
         v.iTo = 10000
-        Dim a = Enumerable.Range(0, 14).Select(Function(i) Task.Run(Function() v.exchange(gReq("local/asweb/sess/msg", "fNodeCreate", String.Format("<info urn=""j14.pool.n{0}""/>", i))))).ToArray()
-        Assert.True(Task.WaitAll(a, 90000))
+        ' each caller on a thread of its own, as a program using the COM class calls it: exchange blocks its
+        ' caller, and 14 blocked pool threads would leave the replies' continuations waiting for new ones
+        Dim a(13) As String
+        Dim aThread = Enumerable.Range(0, 14).Select(Function(i) New Thread(Sub()
+                                                                                Try
+                                                                                    a(i) = v.exchange(gReq("local/asweb/sess/msg", "fNodeCreate", String.Format("<info urn=""j14.pool.n{0}""/>", i)))
+                                                                                Catch ex As Exception
+                                                                                    a(i) = ex.Message
+                                                                                End Try
+                                                                            End Sub) With {.IsBackground = True}).ToArray()
+        For Each t In aThread
+            t.Start()
+        Next
         For i = 0 To a.Length - 1
-            Assert.Contains(String.Format("<node urn=""j14.pool.n{0}"" ttl=""300"" bNew=""1""/>", i), a(i).Result)
+            Assert.True(aThread(i).Join(90000))
+            Assert.Contains(String.Format("<node urn=""j14.pool.n{0}"" ttl=""300"" bNew=""1""/>", i), a(i))
         Next
     End Sub
 
