@@ -89,10 +89,10 @@ Public Class CEngineDir
         Return p
     End Function
 
-    ''' <summary>stops an engine with Enter; True when it ended within 20 s</summary>
+    ''' <summary>stops an engine with Enter; True when it ended within 90 s (Mono 6.8's shutdown may lag up to 60 s, mono/mono#9000)</summary>
     Public Shared Function gfStop(p As Diagnostics.Process) As Boolean
         p.StandardInput.WriteLine()
-        Return p.WaitForExit(20000)
+        Return p.WaitForExit(90000)
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
