@@ -11,6 +11,7 @@ Friend MustInherit Class CAsyncResultHttpHandler
     Friend m_vObject As [Object]
     Friend m_vAsyncCallback As AsyncCallback
     Friend m_vHttpContext As HttpContext
+    Friend m_vException As Exception
 
     Public ReadOnly Property AsyncState() As Object Implements IAsyncResult.AsyncState
         Get
@@ -42,9 +43,15 @@ Friend MustInherit Class CAsyncResultHttpHandler
         ' Pool threads carry no request context. Setting it lets code using
         ' HttpContext.Current see this request.
         HttpContext.Current = m_vHttpContext
-        Me.ProcessRequest()
+        ' An exception of ProcessRequest is kept for EndProcessRequest, which throws it on the
+        ' request's side; the callback runs all the same.
+        Try
+            Me.ProcessRequest()
+        Catch ex As Exception
+            m_vException = ex
+        End Try
         ' Set before the callback so IsCompleted is already true when ASP.NET ends the
-        ' request. If ProcessRequest throws, neither this nor the callback runs.
+        ' request.
         m_bCompleted = True
         Me.m_vAsyncCallback(Me)
     End Sub

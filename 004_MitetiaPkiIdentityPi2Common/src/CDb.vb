@@ -354,54 +354,62 @@ Public Class CDb
 
         Me.spExecB(strName, bOpen)
 
-        For Each strItem As String In astr
-            astrPart = strItem.Split(New [Char]() {"/"c})
+        ' A value that does not convert closes the connection that spExecB opened.
+        Try
+            For Each strItem As String In astr
+                astrPart = strItem.Split(New [Char]() {"/"c})
 
-            Dim obj As [Object] = DBNull.Value
-            Select Case astrPart(1)
-                Case "b"
+                Dim obj As [Object] = DBNull.Value
+                Select Case astrPart(1)
+                    Case "b"
 
-                    vSqlDbType = SqlDbType.Bit
-                    If (astrPart(2) <> "!0") Then
-                        obj = CInt(astrPart(2))
-                        Exit Select
-                    Else
-                        Exit Select
-                    End If
-                Case "dt"
-                    vSqlDbType = SqlDbType.DateTime
-                    If (astrPart(2) <> "!0") Then
-                        ' DateTime.Parse uses the current culture.
-                        obj = DateTime.Parse(astrPart(2))
-                        Exit Select
-                    Else
-                        Exit Select
-                    End If
-                Case "i"
-                    vSqlDbType = SqlDbType.Int
-                    If (astrPart(2) <> "!0") Then
-                        obj = CInt(astrPart(2))
-                        Exit Select
-                    Else
-                        Exit Select
-                    End If
-                Case Else
-                    ' Rejoins VarChar values that contain "/", e.g. "note/s/a/b" gives @note =
-                    ' "a/b".
-                    Dim count As Integer = astrPart.Count() - 1
-                    For i As Integer = 3 To count
-                        astrPart(2) = astrPart(2) + String.Format("/{0}", astrPart(i))
-                    Next
-                    vSqlDbType = SqlDbType.VarChar
-                    If (astrPart(2) <> "!0") Then
-                        obj = astrPart(2)
-                        Exit Select
-                    Else
-                        Exit Select
-                    End If
-            End Select
-            Me.ParamSqlSet(String.Format("@{0}", astrPart(0)), vSqlDbType, -1, obj, ParameterDirection.Input)
-        Next
+                        vSqlDbType = SqlDbType.Bit
+                        If (astrPart(2) <> "!0") Then
+                            obj = CInt(astrPart(2))
+                            Exit Select
+                        Else
+                            Exit Select
+                        End If
+                    Case "dt"
+                        vSqlDbType = SqlDbType.DateTime
+                        If (astrPart(2) <> "!0") Then
+                            ' DateTime.Parse uses the current culture.
+                            obj = DateTime.Parse(astrPart(2))
+                            Exit Select
+                        Else
+                            Exit Select
+                        End If
+                    Case "i"
+                        vSqlDbType = SqlDbType.Int
+                        If (astrPart(2) <> "!0") Then
+                            obj = CInt(astrPart(2))
+                            Exit Select
+                        Else
+                            Exit Select
+                        End If
+                    Case Else
+                        ' Rejoins VarChar values that contain "/", e.g. "note/s/a/b" gives @note =
+                        ' "a/b".
+                        Dim count As Integer = astrPart.Count() - 1
+                        For i As Integer = 3 To count
+                            astrPart(2) = astrPart(2) + String.Format("/{0}", astrPart(i))
+                        Next
+                        vSqlDbType = SqlDbType.VarChar
+                        If (astrPart(2) <> "!0") Then
+                            obj = astrPart(2)
+                            Exit Select
+                        Else
+                            Exit Select
+                        End If
+                End Select
+                Me.ParamSqlSet(String.Format("@{0}", astrPart(0)), vSqlDbType, -1, obj, ParameterDirection.Input)
+            Next
+        Catch ex As Exception
+            If (bOpen = True) Then
+                Me.Close()
+            End If
+            Throw
+        End Try
         Me.SpExecE(True, bOpen)
         ' bOpen defaults to False, so unless it is passed True the caller must have opened the
         ' connection.

@@ -85,8 +85,11 @@ Public Class CHttp
                 dwLen = CInt(m_vHttpWebResponse.ContentLength)
                 ' Read may return fewer bytes than asked, so the loop keeps reading until the
                 ' declared length is reached.
+                ' A Read of 0 is the end of the stream: a shorter body fails the check below.
                 While (dw < dwLen)
-                    dw += vStreamRx.Read(apbyte, dw, dwLen - dw)
+                    Dim dwRead As Integer = vStreamRx.Read(apbyte, dw, dwLen - dw)
+                    If (dwRead <= 0) Then Exit While
+                    dw += dwRead
                 End While
                 If (dw <> m_vHttpWebResponse.ContentLength) Then
                     Throw New Exception(String.Format("length read {0} differs from length expected {1}", dw, m_vHttpWebResponse.ContentLength))

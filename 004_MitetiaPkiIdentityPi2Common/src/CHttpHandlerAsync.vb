@@ -19,9 +19,11 @@ Public MustInherit Class CHttpHandlerAsync
     End Function
 
     ''' <summary>
-    ''' There is nothing to finish here. No result or exception is passed back.
+    ''' No result is passed back; an exception of the work is thrown here.
     ''' </summary>
     Public Sub EndProcessRequest(ByVal result As System.IAsyncResult) Implements System.Web.IHttpAsyncHandler.EndProcessRequest
+        Dim ex As Exception = DirectCast(result, CAsyncResultHttpHandler).m_vException
+        If ex IsNot Nothing Then Throw New HttpException(500, ex.Message, ex)
     End Sub
 
     Public ReadOnly Property IsReusable() As Boolean Implements System.Web.IHttpHandler.IsReusable

@@ -129,9 +129,13 @@ Public Class CWs
             iNs = InStr(strXml, ">")
             strXml = strXml.Remove(0, iNs)
             iNs = InStrRev(strXml, "<")
+            ' a self-closing element has no content
+            If iNs = 0 Then Return ""
             strXml = strXml.Remove(iNs - 1, strXml.Length - iNs + 1)
         Else
             iNs = InStr(strXml, "xmlns=""")
+            ' without a default namespace the markup is returned unchanged
+            If iNs = 0 Then Return strXml
             iNsEnd = InStr(iNs + 7, strXml, """")
             strXml = strXml.Remove(iNs - 1, iNsEnd - iNs + 1)
         End If

@@ -233,6 +233,8 @@ Public Class CXmlSign
         System.Security.Cryptography.X509Certificates.X509FindType.FindByThumbprint,
         vX509Certificate2.Thumbprint,
         True)
+      ' the store's copy carries the private key that a certificate read from a file lacks
+      If certCollection.Count > 0 Then vX509Certificate2 = certCollection.Item(0)
 
       vArrayList = ComputeChain(vX509Certificate2)
 
@@ -418,11 +420,30 @@ lblReturn:
       vXmlElem = m_vXmlDocument.SelectSingleNode(
         strXpathReturn,
         m_vXmlNamespaceManager)
+      ' Only an element that a reference of the signature covers (the referenced element, as
+      ' SignedXml resolved it, or one inside it) is returned.
+      If vXmlElem IsNot Nothing AndAlso Not XmlSigned(vXmlElementSignature, vXmlElem) Then
+        Throw New Exception(String.Format("the element at {0} is not signed", strXpathReturn))
+      End If
       bfLogging.WriteFmt("CXmlSign::VerifyXml", "", "E")
 
     End If
     Return vXmlElem
 
+  End Function
+
+  Private Function XmlSigned(ByVal vXmlElementSignature As XmlElement, ByVal vXmlElem As XmlElement) As Boolean
+    Dim vSignedXml As New System.Security.Cryptography.Xml.SignedXml(m_vXmlDocument)
+    For Each vXmlAttribute As XmlAttribute In vXmlElementSignature.SelectNodes("ds:SignedInfo/ds:Reference/@URI", m_vXmlNamespaceManager)
+      If vXmlAttribute.Value = "" Then Return True
+      Dim vXmlElementSigned As XmlElement = vSignedXml.GetIdElement(m_vXmlDocument, vXmlAttribute.Value.TrimStart("#"c))
+      Dim vXmlNode As XmlNode = vXmlElem
+      While vXmlNode IsNot Nothing
+        If vXmlNode Is vXmlElementSigned Then Return True
+        vXmlNode = vXmlNode.ParentNode
+      End While
+    Next
+    Return False
   End Function
 
   Public Sub VerifyXmlSignCheckNew(ByVal vXmlElementSignature As XmlElement)

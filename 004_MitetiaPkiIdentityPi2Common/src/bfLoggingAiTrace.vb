@@ -25,13 +25,14 @@ Public Class bfLoggingAiTrace
   Public Sub New(vILoggingFormat As ILoggingFormat, vXmlNode As XmlNode)
     MyBase.New(vILoggingFormat, vXmlNode)
 
-    Dim aElementInfo As XmlElement = CType(vXmlNode.SelectSingleNode("info"), XmlElement)
+    Dim aElementInfo As XmlElement
     Dim strMixed As String
     Dim astr() As String
     
     If vXmlNode Is Nothing Then
       Return
     End If
+    aElementInfo = CType(vXmlNode.SelectSingleNode("info"), XmlElement)
 
     m_strIdScope = aElementInfo.GetAttribute("idScope")
     If m_strIdScope = "" Then m_strIdScope = "unk"

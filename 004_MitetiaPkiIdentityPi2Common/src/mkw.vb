@@ -144,7 +144,8 @@ Public MustInherit Class CWsClt
                 'in ogni caso, send eventuale eccezione originaria, senza informazioni perse
                 If (m_vArrayListCError IsNot Nothing AndAlso m_vArrayListCError.Count > 0) Then
                     ce = DirectCast(m_vArrayListCError.Item(0), CError)
-                    If (ce.m_strObjectName.StartsWith("err.auth") And ce.m_strDescr = "missing artifacts") Then
+                    ' Only the first failure fetches tickets; the retry's failure is thrown.
+                    If (ce.m_strObjectName.StartsWith("err.auth") And ce.m_strDescr = "missing artifacts" And dw = 0) Then
                         bCkTicket = True
                     Else
                         Throw New Exception("ExchangeCheck::" & strFunc & ":" & ce.m_strDescr)
@@ -155,7 +156,7 @@ Public MustInherit Class CWsClt
             Finally
             End Try
             dw += 1
-            ' The loop exits after the retry (dw = 2) or whenever no ticket fetch is pending.
+            ' The retry returns or throws, so the loop never gets past dw = 1.
             If (Not bCkTicket Or dw > 1) Then Exit While
         End While
         Return Nothing
@@ -414,7 +415,7 @@ Public Class CWsCltSc2Ip
     '*** fSamlAuthnRequest
     Public Function fSamlAuthnRequest(ByVal strSp As String, ByVal strOso As String) As String
         '*** costruisce stringa saml AuthnRequest 
-        Dim strParamIn As String = String.Format("<samlp:AuthnRequest" &
+        Dim strParamIn As String = String.Format(Globalization.CultureInfo.InvariantCulture, "<samlp:AuthnRequest" &
             " xmlns:samlp=""urn:oasis:names:tc:SAML:2.0:protocol""" &
             " xmlns:ds=""http://www.w3.org/2000/09/xmldsig#""" &
             " xmlns=""urn:oasis:names:tc:SAML:2.0:assertion""" &
@@ -452,6 +453,7 @@ Public Class CWsCltSc2Ip
     '*** gestione ticket (authentication request -- retrieval ticket)
     '*** AUTHENTICATION if DEMAND
     Public Function fTicketGet(ByVal strSp As String, ByVal strOso As String) As String
+        Dim bAuth As Boolean
         fTicketGet = ""
         While (True)
             Try
@@ -470,10 +472,12 @@ Public Class CWsCltSc2Ip
                 End If
                 Return Me.fSamlAuthnRequest(strSp, strOso)
             Catch ex As Exception
-                If (ex.Message <> "not authenticated") Then
+                ' One authentication a call: still not authenticated after it is an error.
+                If (ex.Message <> "not authenticated" OrElse bAuth) Then
                     Throw New Exception(String.Format("fTicketGet SP={0} strOso={1} err={2}", strSp, strOso, ex.Message))
                 Else
                     'perform authentication
+                    bAuth = True
                     Me.Auth()
                 End If
             End Try

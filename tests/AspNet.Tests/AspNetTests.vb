@@ -33,6 +33,10 @@ Public Class AspNetTests
             Assert.Equal("text/xml;charset=utf-8", vTuple.Item1.ContentType)
             Assert.Equal(vTuple.Item2.Length.ToString(), vTuple.Item1.Headers("Content-Length"))
         Next
+        ' an id escaped in the request comes back escaped; an empty param gives an empty echo
+        Dim vXmlElement = Res("wsSync.ashx", CWebHost.Req("fEcho", "").Replace("id=""7""", "id=""a&amp;&quot;&lt;b""").Replace("<param></param>", "<param/>"))
+        Assert.Equal("a&""<b", vXmlElement.GetAttribute("id"))
+        Assert.Equal("", vXmlElement("param")("echo").InnerXml)
     End Sub
 
     ' J23: bad XML, a bad version, an unknown namespace, an unknown function each give the errors
@@ -78,9 +82,18 @@ Public Class AspNetTests
         Next
     End Sub
 
+    ''' <summary>a client whose artifacts never reach the service (left out of each request)</summary>
+    Private Class CWsCltAspxNoArtifacts
+        Inherits CWsCltAspx
+        Public Overrides Function ParamIn(ByVal strParamIn As String) As String
+            Return ""
+        End Function
+    End Class
+
     ' J24: a service wanting artifacts answers "missing artifacts"; ExchangeCheck gets the ticket
     ' from the identity provider (the wsSc2Ip stand-in) through CWsCltSc2Ip, which signs in by FORM
-    ' when told "not authenticated", and retries; any other error is thrown.
+    ' when told "not authenticated", and retries once; any other error, a retry refused again, or
+    ' an identity provider still answering "not authenticated" after the sign-in, is thrown.
     <Fact>
     Public Sub ExchangeCheckGetsTicketsAndRetries()
         Dim iPort = gPortFree()
@@ -97,6 +110,17 @@ Public Class AspNetTests
                 Assert.Equal("<param ><ok /></param>", CWs.XmlElemGetWithnoDefaultNs(vXmlElement, False))
                 Dim ex = Assert.Throws(Of Exception)(Function() vCWsCltAspx.ExchangeCheck("fNone", ""))
                 Assert.Equal("ExchangeCheck::fNone:unknown function", ex.Message)
+                Dim vCWsCltNo As New CWsCltAspxNoArtifacts() With {.m_strNs = CWebHost.NS, .m_strVer = "1.0", .m_strName = "wsExample",
+                    .m_strUrl = vCWsCltAspx.m_strUrl, .m_vCWsCltSc2Ip = vCWsCltSc2Ip}
+                ex = Assert.Throws(Of Exception)(Function() vCWsCltNo.ExchangeCheck("fArtifacts", ""))
+                Assert.Equal("ExchangeCheck::fArtifacts:missing artifacts", ex.Message)
+
+                ' no cookies kept: each request after the sign-in is a new session
+                vCWsCltAspx.m_vCWsCltSc2Ip = New CWsCltSc2Ip() With {.m_strUrl = vCWsCltSc2Ip.m_strUrl, .m_vdgAuth = vCWsCltSc2Ip.m_vdgAuth}
+                vCWsCltAspx.m_vCWsCltSc2Ip.m_vCHttp.m_vCookieContainer = Nothing
+                Dim vTask = Threading.Tasks.Task.Run(Function() vCWsCltAspx.ExchangeCheck("fArtifacts", ""))
+                Assert.True(CType(vTask, IAsyncResult).AsyncWaitHandle.WaitOne(30000), "ExchangeCheck ends")
+                Assert.EndsWith("err=not authenticated", vTask.Exception.InnerException.Message)
             Finally
                 vProcess.Kill()
             End Try

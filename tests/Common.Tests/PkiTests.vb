@@ -21,13 +21,13 @@ Public Class PkiTests
         Return New CXmlSign().VerifyStringXml(strXml, XP_SIGN, "signer", "/samlp:Response/saml:Assertion", {m_vPki.m_vCa}, aCertSps)
     End Function
 
-    Private Function signNew(vX509Certificate2 As X509Certificate2, bWithComments As Boolean) As String
+    Private Function signNew(vX509Certificate2 As X509Certificate2, bWithComments As Boolean, Optional strUri As String = "#_r1", Optional bChain As Boolean = True) As String
         Dim vCXmlSign As New CXmlSign()
         vCXmlSign.m_vXmlDocument = New XmlDocument() With {.PreserveWhitespace = True}
         vCXmlSign.m_vXmlDocument.LoadXml(SAML_RES)
         vCXmlSign.m_vXmlNamespaceManager = New XmlNamespaceManager(vCXmlSign.m_vXmlDocument.NameTable)
         vCXmlSign.m_vXmlNamespaceManager.AddNamespace("saml", "urn:oasis:names:tc:SAML:2.0:assertion")
-        vCXmlSign.signNew("#_r1", "/*/saml:Issuer", Nothing, New ArrayList From {vX509Certificate2}, False, bWithComments)
+        vCXmlSign.signNew(strUri, "/*/saml:Issuer", vX509Certificate2, If(bChain, New ArrayList From {vX509Certificate2}, Nothing), False, bWithComments)
         Return vCXmlSign.m_vXmlDocument.OuterXml
     End Function
 
@@ -63,6 +63,19 @@ Public Class PkiTests
         Dim strHash = CMisc.HashComputeBs(m_vPki.m_vSignerForged.RawData)
         Assert.NotNull(verify(strXmlForged, {New Object() {strHash, "signer"}}))
         Assert.Throws(Of Exception)(Sub() verify(strXmlForged, {New Object() {strHash, "other"}}))
+
+        ' without a chain, the key is the store's copy of a certificate read without it
+        Assert.Equal("_a1", verify(signNew(New X509Certificate2(m_vPki.m_vSigner.RawData), False, bChain:=False)).GetAttribute("ID"))
+    End Sub
+
+    ' J27: only an element the signature covers is returned: an unsigned one put where the XPath
+    ' looks is refused
+    <Fact>
+    Public Sub VerifyXmlReturnsOnlyASignedElement()
+        Dim strXml = signNew(m_vPki.m_vSigner, False, "#_a1")
+        Assert.Equal("_a1", verify(strXml).GetAttribute("ID"))
+        Dim strWrapped = strXml.Replace("<saml:Assertion ID=""_a1"">", "<saml:Assertion ID=""_a2""><saml:Subject>mallory</saml:Subject></saml:Assertion><saml:Assertion ID=""_a1"">")
+        Assert.Equal("the element at /samlp:Response/saml:Assertion is not signed", Assert.Throws(Of Exception)(Sub() verify(strWrapped)).Message)
     End Sub
 
     <Fact>
@@ -101,5 +114,17 @@ Public Class PkiTests
         Assert.Equal("invalid signature: too old", Assert.Throws(Of Exception)(Sub() CMisc.rsaVerify(rsaSignAt(DateTime.Now.AddMinutes(-2), "d", m_vPki.m_vSigner), m_vPki.m_vCa)).Message)
         Assert.Equal("d", CMisc.rsaVerify(rsaSignAt(DateTime.Now.AddSeconds(-30), "d", m_vPki.m_vSigner), m_vPki.m_vCa))
         Assert.Equal("invalid signature: not trusted", Assert.Throws(Of Exception)(Sub() CMisc.rsaVerify(CMisc.rsaSign("d", m_vPki.m_vSignerForged, ""), m_vPki.m_vCa)).Message)
+
+        ' signed under a culture of other date and time separators
+        Dim vCultureInfo = CType(Globalization.CultureInfo.InvariantCulture.Clone(), Globalization.CultureInfo)
+        vCultureInfo.DateTimeFormat.DateSeparator = "-"
+        vCultureInfo.DateTimeFormat.TimeSeparator = "."
+        Dim vCultureInfoWas = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = vCultureInfo
+        Try
+            Assert.Equal("e", CMisc.rsaVerify(CMisc.rsaSign("e", m_vPki.m_vSigner, ""), m_vPki.m_vCa))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = vCultureInfoWas
+        End Try
     End Sub
 End Class

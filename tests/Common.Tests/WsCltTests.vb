@@ -20,6 +20,25 @@ Public Class WsCltTests
 
     Private Const ERR As String = "<error><objectName>{0}</objectName><src>ip1</src><ctxt>auth</ctxt><descr>{1}</descr><detail>d</detail></error>"
 
+    ' J24: a body shorter than its Content-Length fails the exchange instead of reading on forever
+    <Fact>
+    Public Sub Exchange2aByteFailsOnABodyShorterThanItsLength()
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        Threading.Tasks.Task.Run(Sub()
+                                     Using c = l.AcceptTcpClient(), s = c.GetStream()
+                                         Dim aByte(4095) As Byte
+                                         s.Read(aByte, 0, aByte.Length)
+                                         aByte = Text.Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Length: 100" & vbCrLf & "Connection: close" & vbCrLf & vbCrLf & "abc")
+                                         s.Write(aByte, 0, aByte.Length)
+                                     End Using
+                                     l.Stop()
+                                 End Sub)
+        Dim vTask = Threading.Tasks.Task.Run(Function() New CHttp() With {.m_dwToMsec = 10000}.Exchange2aByte("", String.Format("http://127.0.0.1:{0}/", CType(l.LocalEndpoint, Net.IPEndPoint).Port)))
+        Assert.True(CType(vTask, IAsyncResult).AsyncWaitHandle.WaitOne(20000), "the exchange ends")
+        Assert.Equal("length read 3 differs from length expected 100", Assert.Throws(Of AggregateException)(Function() vTask.Result).InnerException.Message)
+    End Sub
+
     <Fact>
     Public Sub XmlCheckRaisesTheFirstErrorOfTheRes()
         Dim v = cltWith("<res xmlns=""" & NS & """ version=""0.1"" id=""7"" func=""fAuth""><header host=""h""/><errors>" &
