@@ -125,9 +125,9 @@ Friend Class CAuthCtx
                     If strOffice <> "" Then
                         Me.m_vCAuthPersist.m_straOso += "</suboffices></office>"
                     End If
-                    Me.m_vCAuthPersist.m_straOso += $"<office name=""{pair(0)}""><suboffices>"
+                    Me.m_vCAuthPersist.m_straOso += $"<office name=""{System.Security.SecurityElement.Escape(pair(0))}""><suboffices>"
                 End If
-                Me.m_vCAuthPersist.m_straOso += $"<suboffice name=""{pair(1)}""><usrs><usr name=""{pair(2)}""/></usrs></suboffice>"
+                Me.m_vCAuthPersist.m_straOso += $"<suboffice name=""{System.Security.SecurityElement.Escape(pair(1))}""><usrs><usr name=""{System.Security.SecurityElement.Escape(pair(2))}""/></usrs></suboffice>"
                 ' Only the first row is written to the registry, as office/suboffice/user.
                 If strOffice = "" Then
                     My.Computer.Registry.SetValue(CAuthCtx.STR_REG, "oSo", $"{pair(0)}/{pair(1)}/{pair(2)}")

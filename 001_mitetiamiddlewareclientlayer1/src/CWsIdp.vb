@@ -105,7 +105,7 @@ Partial Friend Class CWsIdp
         vCAuthPersist = CGlobal.authCtx.fGet(Me, False, False)
 
         m_vStringBuilderResParam.Append(String.Format("<credential  authClsInst=""{0}"" id=""{1}""
-            descr=""{2}""/>", vCAuthPersist.m_strAuthType, vCAuthPersist.m_strAuthId, vCAuthPersist.m_strAuthDescr))
+            descr=""{2}""/>", System.Security.SecurityElement.Escape(vCAuthPersist.m_strAuthType), System.Security.SecurityElement.Escape(vCAuthPersist.m_strAuthId), System.Security.SecurityElement.Escape(vCAuthPersist.m_strAuthDescr)))
     End Sub
     'fGet credential
     ' <<<<

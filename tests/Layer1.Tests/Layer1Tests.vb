@@ -240,6 +240,16 @@ Public Class Layer1Tests
         Assert.StartsWith("not authenticated", descr(exch("wsIdp", "fTicketGet", "<info office=""OF1"" subOffice=""SO1"" sp=""portal""/>")))
     End Sub
 
+    ' J19: an element's markup without its default namespace: a self-closing element has no inner
+    ' markup, and one without a default namespace comes back as it is
+    <Fact>
+    Public Sub XmlElemGetWithnoDefaultNs_EmptyElementAndNoDefaultNamespace()
+        Dim vXmlDocument As New XmlDocument()
+        vXmlDocument.LoadXml("<a x=""1""/>")
+        Assert.Equal("", CWs.XmlElemGetWithnoDefaultNs(vXmlDocument.DocumentElement, True))
+        Assert.Equal("<a x=""1"" />", CWs.XmlElemGetWithnoDefaultNs(vXmlDocument.DocumentElement, False))
+    End Sub
+
     <Fact>
     Public Sub Store_LockedByOneProcess_HoldsOffTheOther()
         Dim vTask = Task.Run(Sub() CGlobal.m_gCGlobal.lock(Sub() Thread.Sleep(4000)))

@@ -90,9 +90,13 @@ Public Class CWs
             i1 = str.IndexOf(">"c)
             str = str.Remove(0, i1 + 1)
             i1 = str.LastIndexOf("<"c)
+            ' a self-closing element has no content
+            If i1 < 0 Then Return ""
             str = str.Remove(i1, str.Length - i1)
         Else
             i1 = str.IndexOf("xmlns=""")
+            ' without a default namespace the markup is returned unchanged
+            If i1 < 0 Then Return str
             Dim i2 = str.IndexOf("""", i1 + 7)
             str = str.Remove(i1, i2 - i1 + 1)
         End If

@@ -297,7 +297,7 @@ strSp = System.Web.HttpUtility.HtmlEncode(strSp)
 strOso = System.Web.HttpUtility.HtmlEncode(strOso)
 ' The leading "_" is needed because an XML ID must not start with a digit, and a GUID may. UtcNow
 ' matches the literal Z.
-Dim strParamIn As String = String.Format("<samlp:AuthnRequest xmlns:samlp=""urn:oasis:names:tc:SAML:2.0:protocol"" xmlns:ds=""http://www.w3.org/2000/09/xmldsig#"" xmlns=""urn:oasis:names:tc:SAML:2.0:assertion"" ID=""_{0}"" Version=""2.0"" IssueInstant=""{1:yyyy-MM-ddTHH:mm:ssZ}"">" & _
+Dim strParamIn As String = String.Format(Globalization.CultureInfo.InvariantCulture, "<samlp:AuthnRequest xmlns:samlp=""urn:oasis:names:tc:SAML:2.0:protocol"" xmlns:ds=""http://www.w3.org/2000/09/xmldsig#"" xmlns=""urn:oasis:names:tc:SAML:2.0:assertion"" ID=""_{0}"" Version=""2.0"" IssueInstant=""{1:yyyy-MM-ddTHH:mm:ssZ}"">" & _
     "<Issuer>{2}</Issuer><Subject><NameID Format=""urn:mitetia:pki:pi2:nameid-format:oso"">{3}</NameID></Subject></samlp:AuthnRequest>", _
     Guid.NewGuid().ToString(), DateTime.UtcNow, strSp, strOso)
 strParamIn = Exchange("fSaml", strParamIn)

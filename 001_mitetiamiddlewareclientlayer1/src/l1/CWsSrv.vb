@@ -141,7 +141,7 @@ Public Class CWsSrv
 
         m_vStringBuilderRes.Length = 0
         m_vStringBuilderRes.Append("<?xml version=""1.0"" encoding=""utf-8"" ?>")
-        m_vStringBuilderRes.AppendFormat("<res xmlns=""{0}"" version=""{1}"" id=""{2}"" func=""{3}"" >", m_strNs, m_strVer, m_strId, m_strFunc)
+        m_vStringBuilderRes.AppendFormat("<res xmlns=""{0}"" version=""{1}"" id=""{2}"" func=""{3}"" >", m_strNs, System.Security.SecurityElement.Escape(m_strVer), System.Security.SecurityElement.Escape(m_strId), System.Security.SecurityElement.Escape(m_strFunc))
 
         m_vStringBuilderRes.Append(String.Format("<header host=""{0}"" dt=""{1:yyyy-MM-ddTHH:mm:ssZ}""/>", m_gstrHost, DateTime.UtcNow))
 
