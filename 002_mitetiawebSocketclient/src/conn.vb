@@ -99,6 +99,8 @@ Public MustInherit Class CConn
         logOk("evt_closed", String.Format("st={0}", m_vE_STATE))
         ' Only a pending request is failed. A close in any other state completes nothing.
         If eState = E_STATE.REQ AndAlso m_vTaskCompletionSource IsNot Nothing Then
+            ' The dead socket is dropped (state START), so the next request connects again.
+            closeSilent()
             m_vTaskCompletionSource.SetException(New Exception("connection closed"))
         End If
     End Sub ' evt_closed
@@ -236,9 +238,10 @@ Public MustInherit Class CConn
                     Exit While
                 End If
                 Dim strVar As String = strFile.Substring(i, j - i)
-                strFile = strFile.Replace($"%ENV_{strVar}%", Environment.GetEnvironmentVariable(strVar))
-                ' Scanning resumes in the string as it is after the replacement.
-                i = j + 1
+                Dim strVal As String = Environment.GetEnvironmentVariable(strVar)
+                strFile = strFile.Replace($"%ENV_{strVar}%", strVal)
+                ' Scanning resumes after the value that took the marker's place (at i - 5).
+                i = i - 5 + If(strVal, "").Length
             End While
             '
             Dim strDir = System.IO.Path.GetDirectoryName(strFile)

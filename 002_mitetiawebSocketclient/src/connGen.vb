@@ -56,10 +56,12 @@ Implements IConnGen
             CConn.m_gvCLoggingEnvironment.WriteFmt("connGen::exchange", "", "B guid={0} In=[{1}]", strGuid, strIn)
 
             ' avoid to many requestResponse methods bebings exchanged in "sae time" (-> not anymore a multitask toolkit -> poll of socket)
-            CConn.m_gvSemaphore.WaitOne(30000)
-            ' Set as soon as the wait returns, so every path out of the Try releases the semaphore
-            ' for this call.
-            bSemaphoreWaitDone = True
+            ' Set when the wait got a slot, so every path out of the Try releases the semaphore
+            ' for this call, and only then; no slot within 30 s is an error.
+            bSemaphoreWaitDone = CConn.m_gvSemaphore.WaitOne(30000)
+            If Not bSemaphoreWaitDone Then
+                Throw New Exception("unable to find a free connection from the pool")
+            End If
 
             ' find a free connexion form the pool
             CConn.m_gvCLoggingEnvironment.WriteFmt("connGen::exchange", "", "B Find guid={0} In=[{1}]", strGuid, strIn)

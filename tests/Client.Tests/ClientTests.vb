@@ -56,6 +56,37 @@ Public Class ClientTests
             Assert.True(aThread(i).Join(90000))
             Assert.Contains(String.Format("<node urn=""j14.pool.n{0}"" ttl=""300"" bNew=""1""/>", i), a(i))
         Next
+        ' every connection of the pool is on the session server: one of them goes to the port set now
+        v.iPort = 10219
+        Assert.Equal("unknown function", fEx(Sub() v.exchange(gReq("local/asweb/glob/gen", "fNone", ""))).Message)
+    End Sub
+
+    ' J14: an exchange that finds the whole pool busy for 30 s fails; the exchanges that held it end
+    ' with their answers
+    <Fact>
+    Public Sub J14_ConnGenFailsWhenThePoolStaysBusyAndTheOthersEnd()
+        Using vSrv As New CCloudSrv(m_v.m_strPfx)
+            Dim v As New connGen With {.iPort = vSrv.m_iPort, .iTo = 60000}
+            Dim a(9) As String
+            Dim aThread = Enumerable.Range(0, 10).Select(Function(i) New Thread(Sub()
+                                                                                    Try
+                                                                                        a(i) = v.exchange(gReq("cloud/global/msg", "fSlow", ""))
+                                                                                    Catch ex As Exception
+                                                                                        a(i) = ex.Message
+                                                                                    End Try
+                                                                                End Sub) With {.IsBackground = True}).ToArray()
+            For Each t In aThread
+                t.Start()
+            Next
+            Thread.Sleep(1000)
+            Dim vStopwatch = Diagnostics.Stopwatch.StartNew()
+            Assert.Equal("unable to find a free connection from the pool", fEx(Sub() v.exchange(gReq("cloud/global/msg", "fSubscribeOn", ""))).Message)
+            Assert.True(vStopwatch.ElapsedMilliseconds >= 29000, vStopwatch.ElapsedMilliseconds.ToString())
+            For i = 0 To a.Length - 1
+                Assert.True(aThread(i).Join(90000))
+                Assert.Contains("func=""fSlow""", a(i))
+            Next
+        End Using
     End Sub
 
     <Fact>
@@ -122,6 +153,9 @@ Public Class ClientTests
             Dim strPush = fTake(q, 10000)
             Assert.NotNull(strPush)
             Assert.Contains("func=""fPush""", strPush)
+            ' the server closing the connection fails the pending request; the next one connects again
+            Assert.Equal("connection closed", fEx(Sub() v.exchange(gReq("cloud/global/msg", "fClose", ""))).Message)
+            Assert.Contains("func=""fEcho""", v.exchange(gReq("cloud/global/msg", "fEcho", "")))
             v.iTo = 500
             Assert.Equal("timeout", fEx(Sub() v.exchange(gReq("cloud/global/msg", "fSilent", ""))).Message)
         End Using
@@ -210,7 +244,8 @@ Public Class CCloudSess
 End Class
 
 ''' <summary>a server of the cloud msg namespace for connMsgCloud (not part of this project): it
-''' answers each request, follows fSubscribeOn with an fPush, and leaves fSilent unanswered</summary>
+''' answers each request, follows fSubscribeOn with an fPush, answers fSlow after 35 s, closes the
+''' connection on fClose and leaves fSilent unanswered</summary>
 Public Class CCloudSrv
     Implements IDisposable
 
@@ -225,6 +260,14 @@ Public Class CCloudSrv
                 d.LoadXml(str)
                 Dim strFunc = d.DocumentElement.GetAttribute("func")
                 If strFunc = "fSilent" Then Return
+                If strFunc = "fClose" Then
+                    s.Close()
+                    Return
+                End If
+                If strFunc = "fSlow" Then
+                    Task.Delay(35000).ContinueWith(Sub(t) s.SendResponse(String.Format("<res xmlns=""{0}"" version=""0.1"" id=""1"" func=""fSlow""><param/></res>", d.DocumentElement.NamespaceURI)))
+                    Return
+                End If
                 For Each f In If(strFunc = "fSubscribeOn", {strFunc, "fPush"}, {strFunc})
                     s.SendResponse(String.Format("<res xmlns=""{0}"" version=""0.1"" id=""1"" func=""{1}""><param/></res>", d.DocumentElement.NamespaceURI, f))
                 Next
