@@ -132,7 +132,8 @@ Friend Class COriginCtlOpPub
         Catch ex As Exception
             bfLogging.Write("COriginCtlOpPub:process", "{e}", ex.Message)
 
-            If Date.Compare(m_dtExp, Date.Now) < 0 Then GoTo lblNext
+            ' Data still valid is kept for the next run; expired data is removed below.
+            If Date.Compare(m_dtExp, Date.Now) > 0 Then GoTo lblNext
         End Try
 
         '--- remove data ---

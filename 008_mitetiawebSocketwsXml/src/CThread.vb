@@ -99,6 +99,8 @@ Public Class CWorkItem
         If m_vManualResetEvent Is Nothing Then
             m_vManualResetEvent = New ManualResetEvent(False)
         End If
+        ' An item that finished while the event was being made did not see it: checked again.
+        If (m_vE_STATUS < E_STATUS.INIT) Then Return True
         Return m_vManualResetEvent.WaitOne(iMs)
     End Function
 End Class

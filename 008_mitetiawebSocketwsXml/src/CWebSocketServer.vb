@@ -11,6 +11,10 @@ Public Class CWebSocketServer
 	''' first instance win.
 	''' </summary>
 	Private Shared m_gbInit As Boolean = False
+	''' <summary>
+	''' Instances started and not yet stopped: the last one to stop ends the global setup.
+	''' </summary>
+	Private Shared m_giStarted As Integer = 0
 
 	Protected Overrides Sub OnStartup()
 
@@ -39,12 +43,21 @@ Public Class CWebSocketServer
 		AddHandler Me.NewMessageReceived, AddressOf dgNewMessageReceived
 		AddHandler Me.SessionClosed, AddressOf dgSessionClosed
 		AddHandler Me.NewSessionConnected, AddressOf dNewSessionConnected
+		m_giStarted += 1
 
 		MyBase.OnStartup()
 	End Sub
 
 	Protected Overrides Sub OnStopped()
-		CWsAsWeb.gTerm()
+		' Removed, so a start that follows adds them once again.
+		RemoveHandler Me.NewMessageReceived, AddressOf dgNewMessageReceived
+		RemoveHandler Me.SessionClosed, AddressOf dgSessionClosed
+		RemoveHandler Me.NewSessionConnected, AddressOf dNewSessionConnected
+		m_giStarted -= 1
+		If m_giStarted = 0 Then
+			CWsAsWeb.gTerm()
+			m_gbInit = False
+		End If
 		MyBase.OnStopped()
 	End Sub
 

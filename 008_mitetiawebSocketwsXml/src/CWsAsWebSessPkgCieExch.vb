@@ -242,6 +242,8 @@ Public Class CWsAsWebSessPkgCieExch
                                           tcs,
                                           AddressOf fIsForMe).guidUrn)
         Try
+          ' A package that never answers ends the wait after 30 s, as the subscription wait does.
+          If Not tcs.Task.Wait(30000) Then Throw New TimeoutException("no package response")
           strResult = tcs.Task.Result
         Catch ex As Exception
           Dim e As Exception = ex
@@ -263,19 +265,25 @@ Public Class CWsAsWebSessPkgCieExch
         If subscription <> "" Then CNode.gWsSubscribeOff(Nothing, subscription)
       End Try
     Else
-      If bGuid Then
-        objects = fContextStateQuit(False)
-        m_vAs2Context = objects(1)
-      Else
-        gLog.Write("CWsAsWebSessPkgCieExch::fContextStateQuery", "", "As2Context new B")
-        m_vAs2Context = New AS2COMCONTEXTLib.As2Context
-        gLog.Write("CWsAsWebSessPkgCieExch::fContextStateQuery", "", "As2Context Init B")
-        m_vAs2Context.Init(CWsAsWeb.gWindowGet(Me))
-        gLog.Write("CWsAsWebSessPkgCieExch::fContextStateQuery", "", "As2Context Init E")
-      End If
-      gLog.Write("CWsAsWebSessPkgCieExch::fContextStateQuery", "", "As2Context QueryEx B")
-      i_Result = m_vAs2Context.QueryEx(strQuery, strResult, i_IsCrypted, strSecure)
-      gLog.Write("CWsAsWebSessPkgCieExch::fContextStateQuery", "", "As2Context QueryEx E")
+      Try
+        If bGuid Then
+          objects = fContextStateQuit(False)
+          m_vAs2Context = objects(1)
+        Else
+          gLog.Write("CWsAsWebSessPkgCieExch::fContextStateQuery", "", "As2Context new B")
+          m_vAs2Context = New AS2COMCONTEXTLib.As2Context
+          gLog.Write("CWsAsWebSessPkgCieExch::fContextStateQuery", "", "As2Context Init B")
+          m_vAs2Context.Init(CWsAsWeb.gWindowGet(Me))
+          gLog.Write("CWsAsWebSessPkgCieExch::fContextStateQuery", "", "As2Context Init E")
+        End If
+        gLog.Write("CWsAsWebSessPkgCieExch::fContextStateQuery", "", "As2Context QueryEx B")
+        i_Result = m_vAs2Context.QueryEx(strQuery, strResult, i_IsCrypted, strSecure)
+        gLog.Write("CWsAsWebSessPkgCieExch::fContextStateQuery", "", "As2Context QueryEx E")
+      Catch When Not bGuid AndAlso m_vAs2Context IsNot Nothing
+        ' The one-shot context made here is quit when its Init or QueryEx fails.
+        m_vAs2Context.Quit()
+        Throw
+      End Try
       ' The COM result can carry trailing null characters; they are removed before it goes into
       ' the CDATA response.
       strResult = strResult.TrimEnd(Convert.ToChar(0))
@@ -589,13 +597,13 @@ Public Class CWsAsWebSessPkgCieExch
 
 
   ''' <summary>
-  ''' Returns the shared cached array itself, not a copy. It is re-read from the registry on the
-  ''' first call, and on every call while slot 3 is not "1". Slot 3 defaults to "1", so with no
-  ''' registry value every call reloads.
+  ''' Returns a copy of the shared cached array, taken under its lock, so a reload by another
+  ''' thread never shows. It is re-read from the registry on the first call, and on every call
+  ''' while slot 3 is not "1". Slot 3 defaults to "1", so with no registry value every call reloads.
   ''' </summary>
   Public Shared Function gContExchMsg() As String()
     SyncLock m_gastrContExchMsg
-      If m_gastrContExchMsg(0) <> -1 AndAlso m_gastrContExchMsg(3) <> 1 Then Return m_gastrContExchMsg
+      If m_gastrContExchMsg(0) <> -1 AndAlso m_gastrContExchMsg(3) <> 1 Then Return m_gastrContExchMsg.Clone()
 
       m_gastrContExchMsg(0) = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\assurnet\Services\As2Config", "ContextClassTech", "")
       ' Only the exact value "mitetiaAwski.Document" selects message-bus routing; anything else,
@@ -606,7 +614,7 @@ Public Class CWsAsWebSessPkgCieExch
       m_gastrContExchMsg(3) = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\assurnet\Services\As2Config", "awskiPkgBrowserReadAlways", "1")
       m_gastrContExchMsg(4) = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\assurnet\Services\As2Config", "awskiPkgBrowserWaitMs", "300")
 
-      Return m_gastrContExchMsg
+      Return m_gastrContExchMsg.Clone()
     End SyncLock
   End Function
 #End Region

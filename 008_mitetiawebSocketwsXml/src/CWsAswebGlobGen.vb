@@ -96,6 +96,8 @@ Public Class CWsAswebGlobGen
           vSearcher = New ManagementObjectSearcher(strQuery)
           vCollection = vSearcher.Get()
           strQuery = vCollection.Cast(Of Object)()(0)("CommandLine")
+          vCollection.Dispose()
+          vSearcher.Dispose()
           bType = strQuery.IndexOf("-type g") > 0
           If bType Then Continue For
           iPid = vProcess2.Id

@@ -68,6 +68,7 @@ Dim strRes As String
   End If
  CWsAswebSessCom.gProgIdCheck(m_strProgId)
  m_strV= m_vXmlElementInfo.GetAttribute("ver")
+ CWsAswebSessCom.gPathPartCheck(m_strV)
  m_strUrl = m_vXmlElementInfo.GetAttribute("url")
 
  m_strRes = ""
@@ -149,6 +150,11 @@ Dim vFileVersionInfo As FileVersionInfo
   Else
 
   m_strDll = My.Computer.Registry.GetValue(String.Format("HKEY_CLASSES_ROOT\CLSID\{0}\InprocServer32", m_strClsid), "", "")
+  If m_strDll Is Nothing Then
+   m_strRes &= String.Format(" clsid=""{0}"" msg=""no InprocServer32"" />", m_strClsid)
+   check= "no InprocServer32"
+   Exit Function
+  End If
 
   If m_strDll.ToLower.IndexOf("mscoree.dll")>=0 Then
    bNet = true
@@ -168,7 +174,8 @@ Dim vFileVersionInfo As FileVersionInfo
   m_strDllVer = String.Format("{0}.{1}.{2}.{3}", vFileVersionInfo.FileMajorPart, vFileVersionInfo.FileMinorPart, vFileVersionInfo.ProductBuildPart, vFileVersionInfo.ProductPrivatePart)
   m_strRes &= String.Format(" clsid=""{0}"" dll=""{1}"" ver=""{2}"" bNet=""{3}""/>", m_strClsid, m_strDll, m_strDllVer, iif(bNet,1,0))
 
-  If m_strV <> "" AndAlso Not m_strDllVer.StartsWith(m_strV) Then
+  ' The version asked, whole or its first parts, e.g. 1.2 for 1.2.3.4 but not for 1.20.0.0.
+  If m_strV <> "" AndAlso Not (m_strDllVer = m_strV OrElse m_strDllVer.StartsWith(m_strV & ".")) Then
    check="version mismatch"
   Else
    If m_strProgId.ToLower = "toronto_mail.mail" Then
@@ -367,24 +374,29 @@ Dim bSet As Boolean
 
  vRegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey(strKey, True)
  If vRegistryKey Is Nothing Then Throw New Exception("key does not exist")
- If strType = "key" Then Exit Sub
+ ' The key is closed on every way out.
+ Try
+  If strType = "key" Then Exit Sub
 
- strVal = vRegistryKey.GetValue(strKeyVal)
- vXmlNode = Nothing
+  strVal = vRegistryKey.GetValue(strKeyVal)
+  vXmlNode = Nothing
 
- bSet = vXmlElement.GetAttribute("bSet")="1"
- If strVal Is Nothing Then
-  If Not bSet Then Throw New Exception(String.Format("val {0} does not exist", strKeyVal))
- Else
-  vXmlNode = vXmlElement.Attributes("val")
-  If vXmlNode Is Nothing Then Exit Sub
-  If vXmlNode.Value <> strVal Then
+  bSet = vXmlElement.GetAttribute("bSet")="1"
+  If strVal Is Nothing Then
    If Not bSet Then Throw New Exception(String.Format("val {0} does not exist", strKeyVal))
+  Else
+   vXmlNode = vXmlElement.Attributes("val")
+   If vXmlNode Is Nothing Then Exit Sub
+   If vXmlNode.Value <> strVal Then
+    If Not bSet Then Throw New Exception(String.Format("val {0} does not exist", strKeyVal))
+   End If
   End If
- End If
  
- If vXmlNode Is Nothing Then vXmlNode = vXmlElement.Attributes("val")
- vRegistryKey.SetValue(strKeyVal, vXmlNode.Value)
+  If vXmlNode Is Nothing Then vXmlNode = vXmlElement.Attributes("val")
+  vRegistryKey.SetValue(strKeyVal, vXmlNode.Value)
+ Finally
+  vRegistryKey.Close()
+ End Try
 End Sub
 
 Public Sub insComNetReg(vXmlElement As XmlElement)

@@ -76,20 +76,20 @@ Public Class CWsAswebSessBot
 		Dim strBotExeFilespec As String = strBotCmd.Substring(0, i)
 
 		Dim botProcess As Diagnostics.Process = Diagnostics.Process.GetCurrentProcess()
-		' Five passes at most. Each pass checks for the bot first and starts it only when it
-		' is absent. The jump to l1 skips the i = 5 test, so the throw happens only when none
-		' of the five checks found it.
-		For i = 0 To 4
+		' Six checks at most, iDetectWaitMs apart. The bot is started once, when the first check
+		' finds it absent. The jump to l1 skips the i = 6 test, so the throw happens only when none
+		' of the six checks found it.
+		For i = 0 To 5
 			Dim l = Diagnostics.Process.GetProcessesByName(strBotPname)
 			For Each pp In l
 				' A bot running in another user's session does not count.
 				If pp.SessionId = botProcess.SessionId Then GoTo l1
 			Next
-			Diagnostics.Process.Start(strBotExeFilespec, strBotArgs)
-			Threading.Thread.Sleep(iDetectWaitMs)
+			If i = 0 Then Diagnostics.Process.Start(strBotExeFilespec, strBotArgs)
+			If i < 5 Then Threading.Thread.Sleep(iDetectWaitMs)
 		Next
 l1:
-		If i = 5 Then Throw New Exception(String.Format("the bot run by [{0}] cannot be detected", strBotPname))
+		If i = 6 Then Throw New Exception(String.Format("the bot run by [{0}] cannot be detected", strBotPname))
 
 		Dim strUsers As String = CStr(My.Computer.Registry.GetValue(
 			"HKEY_CURRENT_USER\SOFTWARE\Mitetia\Middleware\3rdParty\bot", "users", ""))

@@ -28,7 +28,18 @@ Public Class CWsAswebSessCom
         If ";Toronto_mail.Mail;eIDStudio.Application;".ToLower.IndexOf(";" & strProgId & ";") < 0 AndAlso Not strProgId.StartsWith("mitetia.") Then
             Throw New Exception(String.Format("progId {0} not supported", strProgId))
         End If
+        gPathPartCheck(strProgId)
 
+    End Sub
+
+    ''' <summary>
+    ''' A progId or version names a folder of the package store: path separators or parent steps
+    ''' would lead out of it.
+    ''' </summary>
+    Friend Shared Sub gPathPartCheck(ByVal str As String)
+        If str.IndexOfAny({"\"c, "/"c}) >= 0 OrElse str.Contains("..") Then
+            Throw New Exception(String.Format("{0} is not a folder name", str))
+        End If
     End Sub
 
     Protected Overrides Sub Process()
@@ -106,6 +117,7 @@ MANIFEX:
         End If
         If Not aParam.Count < 3 Then
             strVersion = aParam(2)
+            gPathPartCheck(strVersion)
         End If
 
         gProgIdCheck(strProgId)
@@ -131,7 +143,7 @@ MANIFEX:
                 Else
                     Directory.CreateDirectory(strPathUserPkg)
 
-                    For Each dir As String In From x In Directory.EnumerateDirectories(strPathUserPkg, "v_*") Order By x Descending
+                    For Each dir As String In Directory.EnumerateDirectories(strPathUserPkg, "v_*").OrderByDescending(Function(x) x, New CComparer)
                         strPathVer = String.Format("{0}\{1}", strPathUserPkg, Path.GetFileName(dir))
                         GoTo ESTRAS
                     Next
@@ -420,7 +432,7 @@ Friend Class CParam
             End Select
         End Get
         Set(ByVal value As Object)
-            If m_strType <> "s" AndAlso value.ToString = "" Then
+            If m_strType <> "s" AndAlso (value Is Nothing OrElse value.ToString = "") Then
                 value = "0"
             End If
 

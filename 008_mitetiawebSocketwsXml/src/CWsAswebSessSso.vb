@@ -42,15 +42,19 @@ Public Class CWsAswebSessSso
     Dim vNode As XmlNode
     Dim strApp As String
     Dim strApps As String()
+    Dim vUri As Uri = Nothing
 
     vNode = m_vXmlElement.SelectSingleNode("a:query/text()", m_vXmlNamespaceManager)
     If vNode Is Nothing Then Return
     strApps = vNode.Value.Split(";"c)
     If strApps.Length < 2 Then Return
-    For i As Integer = 0 To strApps.Length - 1 Step 2
+    ' Pairs of program and url; a last program without its url is left out.
+    For i As Integer = 0 To strApps.Length - 2 Step 2
       strApp = strApps(i)
       If ";C:\Program Files (x86)\Google\Chrome\Application\chrome.exe;".IndexOf(";" + strApp + ";") < 0 Then Return
-      System.Diagnostics.Process.Start(strApp, strApps(i + 1))
+      ' The browser gets one absolute url as its argument, so no command-line flag can be slipped in.
+      If Not Uri.TryCreate(strApps(i + 1), UriKind.Absolute, vUri) Then Throw New Exception("url expected")
+      System.Diagnostics.Process.Start(strApp, vUri.AbsoluteUri)
     Next
 
   End Sub

@@ -223,8 +223,10 @@ Public Class CThreadPool
 			m_vListCThread(i).stop(bAbort)
 		Next
 		m_bRunning = False
-		m_vListCThreadWait.Clear()
-		m_vQueueCWorkItem.Clear()
+		SyncLock Me
+			m_vListCThreadWait.Clear()
+			m_vQueueCWorkItem.Clear()
+		End SyncLock
 		bfLogging.WriteFmt("CThreadPool::stop", "", "E {0} abort={1}", Me, bAbort)
 	End Sub
 

@@ -69,6 +69,15 @@ Public Class BusContextTests
 				Assert.Equal({"init"" guid=""{0}"" guidSess=""S1"">", "query"" guid=""{0}"">hello", "query"" guid=""{0}"">again", "reset"" guid=""{0}"">", "quit"" guid=""{0}"">"}.Select(
 							 Function(x) String.Format("<q urn=""" & x & "</q>", strGuid)), q.ToArray())
 			End Using
+
+			' a package that never answers: the query ends with an error after 30 s
+			Assert.True(gfWait(Function() c.fGet("sess/msg", "fDump", "<info urn=""mitetia.exchContext.query""/>", "a:param/a:node/a:subscr/@n") = "0", 10000))
+			Using p As New CWsClient(m_vCEngine.m_iPortSess)
+				p.fReq("sess/msg", "fSubscribeOn", "<info urn=""mitetia.exchContext.query"" bBubbledMsg=""0"" who=""me""/>", " goblVers=""0.164""")
+				Dim strGuid = c.fGet(CTX, "fContextStateInit", "<query/>", "a:param/a:response/@guid")
+				c.send(CTX, "fContextStateQuery", fQ(strGuid, "silent"))
+				Assert.Equal("no package response", gErr(c.fRes(45000)))
+			End Using
 		End Using
 	End Sub
 
@@ -148,6 +157,15 @@ Public Class InstallTests
 			Assert.Equal("5", gs(r, "a:param/a:ps/a:p"))
 			Assert.True(File.Exists(m_vCEngine.m_strDir & "/home/.local/share/Mitetia/webSocket/wskPkg/mitetia.wskDemo.Calc/v_1.2.3.4/mitetia.wskDemo.dll"))
 			Assert.Equal("cannot found the requested version", s.fErr("sess/com", "fCreate", "<info progId=""mitetia.wskDemo.Calc,mitetia.wskDemo.CCalc,9.9.9.9""/>"))
+			' without a version the newest of the user's copies is taken: 1.10 after 1.9
+			Dim strUserPkg = m_vCEngine.m_strDir & "/home/.local/share/Mitetia/webSocket/wskPkg/mitetia.wskDemo.Calc/"
+			Directory.CreateDirectory(strUserPkg & "v_1.9.0.0")
+			Directory.CreateDirectory(strUserPkg & "v_1.10.0.0")
+			File.Copy(strUserPkg & "v_1.2.3.4/mitetia.wskDemo.dll", strUserPkg & "v_1.10.0.0/mitetia.wskDemo.dll")
+			r = s.fReq("sess/com", "fCreateExchRelease", "<ps progId=""mitetia.wskDemo.Calc,mitetia.wskDemo.CCalc"" f=""Add""><p t=""i"">6</p><p t=""i"" d=""o""/></ps>")
+			Assert.Equal("6", gs(r, "a:param/a:ps/a:p"))
+			' a version that would lead out of the package store is refused before anything is fetched
+			Assert.Equal("1.2.3.4/../../x is not a folder name", g.fErr(INSTALL, "fInstall", String.Format(strInfo, 2, "1.2.3.4/../../x")))
 
 			' COM package: its steps run, then the install waits for the engine of the user's session
 			Dim strErr = g.fErr(INSTALL, "fInstall", "<info byMode=""1"" progId=""mitetia.comDemo.Calc"" ver=""1.2.3.4"" url=""" & m_strUrl & """/>")

@@ -79,6 +79,8 @@ Public Class SessionDriversTests
 			Dim strBrowser = Path.Combine(m_v.m_strDir, "browser.sh")
 			Assert.Null(c.fErr("sess/sso", "fLaunch", "<query>" & strBrowser & ";refused</query>"))
 			Assert.NotNull(c.fErr("sess/sso", "fLaunch", "<query>C:\Program Files (x86)\Google\Chrome\Application\chrome.exe;http://127.0.0.1:9/</query>"))
+			' the listed browser gets a url only, no command-line flag
+			Assert.Equal("url expected", c.fErr("sess/sso", "fLaunch", "<query>C:\Program Files (x86)\Google\Chrome\Application\chrome.exe;--renderer-cmd-prefix=x</query>"))
 			Thread.Sleep(500)
 			Assert.DoesNotContain("refused", File.ReadAllText(m_v.m_fnLaunched))
 
@@ -114,6 +116,8 @@ Public Class SessionDriversTests
 			Assert.Equal("no object for the given guid", gErr(fExch("f=""Add""><p t=""i"">1</p><p/>")))
 			Assert.Equal("empty guid", c.fErr(COM, "fRelease", "<info/>"))
 			Assert.Equal("progId excel.application not supported", c.fErr(COM, "fCreate", "<info progId=""Excel.Application""/>"))
+			' a version that would lead out of the package store
+			Assert.Equal("1.2.3.4/../../x is not a folder name", c.fErr(COM, "fCreate", "<info progId=""mitetia.wskDemo.Calc,mitetia.wskDemo.CCalc,1.2.3.4/../../x""/>"))
 		End Using
 	End Sub
 

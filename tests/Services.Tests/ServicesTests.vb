@@ -164,6 +164,34 @@ Public Class SessionServerTests
             Assert.Equal("0", gs(v.fReq(MSG, "fDump", fInfo("r4")), "a:param/a:node/a:msgs/@n"))
         End Using
     End Sub
+
+    ' J4: a second session server stopped and started again answers each request once, and its
+    ' stop leaves the message bus of the first one running (its messages still end with their ttl)
+    <Fact>
+    Public Sub ASecondServerRestartedAnswersOnceAndItsStopLeavesTheBusRunning()
+        Dim iPort = gPortFree(), strFn = Path.GetTempFileName()
+        File.WriteAllText(strFn, String.Format("<superSocket><servers><server name=""sess2"" serverType=""mitetia.webSocket.wsXml.CWebSocketServer, mitetia.webSocket.wsXml"" ip=""127.0.0.1"" port=""{0}"" type=""session""><xmlFull><originCtl/></xmlFull></server></servers></superSocket>", iPort))
+        Dim vBootstrap As New SuperSocket.SocketEngine.Bootstrap(strFn)
+        vBootstrap.Initialize()
+        Dim vServer = vBootstrap.AppServers(0)
+        vServer.Start()
+        vServer.Stop()
+        vServer.Start()
+        Try
+            Using v As New CWsClient(iPort)
+                v.fReq(MSG, "fNodeCreate", fInfo("r5"))
+                Assert.Null(v.fRes(1000))
+            End Using
+        Finally
+            vServer.Stop()
+            File.Delete(strFn)
+        End Try
+        Using v = fOpen()
+            v.fReq(MSG, "fNodeCreate", fInfo("r6", "ttl=""1"""))
+            fPost(v, "r6", "")
+            Assert.True(gfWait(Function() gs(v.fReq(MSG, "fDump", fInfo("r6")), "a:param/a:node/a:msgs/@n") = "0", 5000))
+        End Using
+    End Sub
 End Class
 
 ''' <summary>J2: the engine as the README starts it (-type g), in a copy of its folder whose servers
