@@ -53,6 +53,7 @@ Public Class CInstallerMy
             ' existing value is kept on reinstall.
             lvKey.SetValue("fnConfig", Context.Parameters("assemblypath").Split(Chr(34))(1) & ".config")
         End If
+        lvKey.Close()
     End Sub
 
     Protected Overrides Sub OnBeforeInstall(ByVal savedState As IDictionary)

@@ -44,10 +44,13 @@ namespace mitetia.webSocket.wsXml.dispatcher {
             global::System.Collections.ArrayList arrKeys = new global::System.Collections.ArrayList();
             global::System.Collections.IDictionaryEnumerator enumerator;
             global::System.Collections.DictionaryEntry pair;
+            // The timer of this sweep: gTerm may dispose of it and clear the field meanwhile.
+            global::System.Threading.Timer vTimer = m_gvTimer;
+            if (vTimer == null) return;
             try {
                 global::Mitetia.Logging.bfLogging.Write("CGlobal::gProcAsync", "", "B");
                 dtNow = System.DateTime.Now;
-                lock (m_gvTimer) {
+                lock (vTimer) {
                     enumerator = m_gHashtableCWebSocketSession.GetEnumerator();
                     while (enumerator.MoveNext()) {
                         pair = (global::System.Collections.DictionaryEntry)enumerator.Current;
@@ -65,16 +68,21 @@ namespace mitetia.webSocket.wsXml.dispatcher {
                 }
             }
             finally {
-                // Rearms the timer even when the sweep fails, so the check repeats every minute.
-                m_gvTimer.Change(60 * 1000, 0);
+                // Rearms the timer even when the sweep fails, so the check repeats every minute,
+                // unless gTerm has disposed of it.
+                lock (vTimer) {
+                    if (m_gvTimer == vTimer) vTimer.Change(60 * 1000, 0);
+                }
             }
             global::Mitetia.Logging.bfLogging.Write("CGlobal::gProcAsync", "", "E");
         }
 
         public static void gTerm() {
             // Stops the timer before the handlers are terminated.
-            m_gvTimer.Change(-1, -1);
-            m_gvTimer = null;
+            lock (m_gvTimer) {
+                m_gvTimer.Dispose();
+                m_gvTimer = null;
+            }
             global::mitetia.webSocket.wsXml.dispatcher.CHandler.gTerm();
         }
     }
