@@ -33,25 +33,32 @@ Public Class ClientTests
         Assert.Contains("bNew=""0""", v.exchange(gReq("local/asweb/sess/msg", "fNodeCreate", "<info urn=""j14.n""/>")))
     End Sub
 
+    ''' <summary>exchanges of v started at once, each on a thread of its own, as a program using the COM class
+    ''' calls it; a(i) gets the answer to f(i) or its error</summary>
+    Private Shared Function fExchangesStart(v As connGen, a As String(), f As Func(Of Integer, String)) As Thread()
+        Dim aThread = Enumerable.Range(0, a.Length).Select(Function(i) New Thread(Sub()
+                                                                                       Try
+                                                                                           a(i) = v.exchange(f(i))
+                                                                                       Catch ex As Exception
+                                                                                           a(i) = ex.Message
+                                                                                       End Try
+                                                                                   End Sub) With {.IsBackground = True}).ToArray()
+        For Each t In aThread
+            t.Start()
+        Next
+        Return aThread
+    End Function
+
     <Fact>
     Public Sub J14_ConnGenRunsExchangesAtOnceOnThePool()
         Dim v As New connGen
         ' more callers than the pool's 10 connections (the rest wait for a free one)
         v.iPort = m_v.m_iPortSess
         v.iTo = 10000
-        ' each caller on a thread of its own, as a program using the COM class calls it: exchange blocks its
-        ' caller, and 14 blocked pool threads would leave the replies' continuations waiting for new ones
+        ' each caller on a thread of its own: exchange blocks its caller, and 14 blocked pool threads would
+        ' leave the replies' continuations waiting for new ones
         Dim a(13) As String
-        Dim aThread = Enumerable.Range(0, 14).Select(Function(i) New Thread(Sub()
-                                                                                Try
-                                                                                    a(i) = v.exchange(gReq("local/asweb/sess/msg", "fNodeCreate", String.Format("<info urn=""j14.pool.n{0}""/>", i)))
-                                                                                Catch ex As Exception
-                                                                                    a(i) = ex.Message
-                                                                                End Try
-                                                                            End Sub) With {.IsBackground = True}).ToArray()
-        For Each t In aThread
-            t.Start()
-        Next
+        Dim aThread = fExchangesStart(v, a, Function(i) gReq("local/asweb/sess/msg", "fNodeCreate", String.Format("<info urn=""j14.pool.n{0}""/>", i)))
         For i = 0 To a.Length - 1
             Assert.True(aThread(i).Join(90000))
             Assert.Contains(String.Format("<node urn=""j14.pool.n{0}"" ttl=""300"" bNew=""1""/>", i), a(i))
@@ -68,16 +75,7 @@ Public Class ClientTests
         Using vSrv As New CCloudSrv(m_v.m_strPfx)
             Dim v As New connGen With {.iPort = vSrv.m_iPort, .iTo = 60000}
             Dim a(9) As String
-            Dim aThread = Enumerable.Range(0, 10).Select(Function(i) New Thread(Sub()
-                                                                                    Try
-                                                                                        a(i) = v.exchange(gReq("cloud/global/msg", "fSlow", ""))
-                                                                                    Catch ex As Exception
-                                                                                        a(i) = ex.Message
-                                                                                    End Try
-                                                                                End Sub) With {.IsBackground = True}).ToArray()
-            For Each t In aThread
-                t.Start()
-            Next
+            Dim aThread = fExchangesStart(v, a, Function(i) gReq("cloud/global/msg", "fSlow", ""))
             Thread.Sleep(1000)
             Dim vStopwatch = Diagnostics.Stopwatch.StartNew()
             Assert.Equal("unable to find a free connection from the pool", fEx(Sub() v.exchange(gReq("cloud/global/msg", "fSubscribeOn", ""))).Message)
