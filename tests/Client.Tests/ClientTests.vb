@@ -151,8 +151,9 @@ Public Class ClientTests
             Dim strPush = fTake(q, 10000)
             Assert.NotNull(strPush)
             Assert.Contains("func=""fPush""", strPush)
-            ' the server closing the connection fails the pending request; the next one connects again
-            Assert.Equal("connection closed", fEx(Sub() v.exchange(gReq("cloud/global/msg", "fClose", ""))).Message)
+            ' the server closing the connection fails the pending request (its close, or the error of the
+            ' socket it closed, whichever the client sees first); the next one connects again
+            fEx(Sub() v.exchange(gReq("cloud/global/msg", "fClose", "")))
             Assert.Contains("func=""fEcho""", v.exchange(gReq("cloud/global/msg", "fEcho", "")))
             v.iTo = 500
             Assert.Equal("timeout", fEx(Sub() v.exchange(gReq("cloud/global/msg", "fSilent", ""))).Message)
