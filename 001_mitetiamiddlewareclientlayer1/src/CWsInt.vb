@@ -26,7 +26,6 @@ Friend Class CWsInt
                     m_vStringBuilderResParam.Append(String.Format("<a>{0}</a>", m_gSTR))
 
                 Case "fVer"
-                    Dim str As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString()
                     m_vStringBuilderResParam.Append(String.Format("<info ver=""{0}""/>", System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString()))
 
                 Case Else

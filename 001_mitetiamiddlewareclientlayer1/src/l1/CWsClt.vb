@@ -481,7 +481,6 @@ End Function
 
 Public Function Exchange2Stream(ByVal strReq As String, ByVal strUrl As String) As System.IO.Stream
 Dim vInpStream As System.IO.Stream = Nothing
-vInpStream = Nothing
 Dim vHttpWebRequest As System.Net.HttpWebRequest = Nothing
 m_strEx = ""
 Try
@@ -537,7 +536,7 @@ vHttpWebRequest.Timeout = m_dwToMsec
 If strReq.Length > 0 Then
 vHttpWebRequest.Method = If(m_strVerb = "", "POST", m_strVerb)
 vHttpWebRequest.ContentType = m_strContentType
-m_aByte = System.Text.Encoding.UTF8.GetBytes(strReq.ToString)
+m_aByte = System.Text.Encoding.UTF8.GetBytes(strReq)
 vHttpWebRequest.ContentLength = m_aByte.Length
 vInpStream = vHttpWebRequest.GetRequestStream
 vInpStream.Write(m_aByte, 0, m_aByte.Length)
