@@ -323,13 +323,13 @@ Partial Friend Class CWsIdp
     '
 
     Public Function certGet(ByVal str As String) As X509Certificate2
-        Dim X509Store As X509Store = New X509Store(StoreName.My, StoreLocation.CurrentUser)
+        Dim vX509Store As X509Store = New X509Store(StoreName.My, StoreLocation.CurrentUser)
 
-        X509Store.Open(OpenFlags.[ReadOnly])
+        vX509Store.Open(OpenFlags.[ReadOnly])
 
-        Dim vX509Certificate2Collection As X509Certificate2Collection = X509Store.Certificates.Find(X509FindType.FindByThumbprint, str, False)
+        Dim vX509Certificate2Collection As X509Certificate2Collection = vX509Store.Certificates.Find(X509FindType.FindByThumbprint, str, False)
 
-        X509Store.Close()
+        vX509Store.Close()
 
         Return vX509Certificate2Collection.Item(0)
     End Function
