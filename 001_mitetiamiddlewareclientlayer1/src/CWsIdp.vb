@@ -90,7 +90,7 @@ Partial Friend Class CWsIdp
             Throw New Exception("o/so not compatible with the current auth context")
         End If
 
-        My.Computer.Registry.SetValue("HKEY_CURRENT_USER\SOFTWARE\Mitetia\pki\identity\pi2\sc\mwNew", "oSo", String.Format("{0}/{1}/{2}", strOffice, strSubOffice, strPid))
+        My.Computer.Registry.SetValue(CAuthCtx.STR_REG, "oSo", String.Format("{0}/{1}/{2}", strOffice, strSubOffice, strPid))
     End Sub
     ' <<<<
     ' fIpMapPid: map o/so/user into a pid
@@ -209,7 +209,7 @@ Partial Friend Class CWsIdp
 
         Dim iAux As Integer
         Dim straAux() As String
-        Dim strOsoSp As String = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\SOFTWARE\Mitetia\pki\identity\pi2\sc\mwNew", "oSo", "")
+        Dim strOsoSp As String = My.Computer.Registry.GetValue(CAuthCtx.STR_REG, "oSo", "")
 
         If strOsoSp = "" Then
             Throw New Exception("no default o/so")
