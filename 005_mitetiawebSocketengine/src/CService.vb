@@ -67,8 +67,6 @@ Public Class CInstallerMy
 
     Public Overrides Sub Uninstall(ByVal mySavedState As System.Collections.IDictionary)
         MyBase.Uninstall(mySavedState)
-
-        Dim lvKey = Microsoft.Win32.Registry.LocalMachine
     End Sub
 End Class
 
