@@ -39,16 +39,11 @@ Public Class CCrypto
 
 	Public Overloads Shared Function gPkcs7Verify(ByVal aByte() As Byte) As Byte()
 		Dim vSignedCms As New SignedCms()
-		vSignedCms = New SignedCms()
 		vSignedCms.Decode(aByte)
 
 		' False also validates signer chains. A failure throws, so content is returned only after
 		' checks pass.
 		vSignedCms.CheckSignature(False)
-
-		For Each mX509Certificate2 As X509Certificate2 In vSignedCms.Certificates
-			Dim subject As String = mX509Certificate2.Subject
-		Next
 
 		Return vSignedCms.ContentInfo.Content
 	End Function
