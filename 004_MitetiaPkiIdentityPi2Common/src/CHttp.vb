@@ -179,7 +179,7 @@ Public Class CHttp
             If (strReq.Length > 0) Then
                 vHttpWebRequest.Method = IIf(m_strVerb = "", "POST", m_strVerb)
                 vHttpWebRequest.ContentType = m_strContentType
-                m_aByte = Encoding.UTF8.GetBytes(strReq.ToString)
+                m_aByte = Encoding.UTF8.GetBytes(strReq)
                 vHttpWebRequest.ContentLength = m_aByte.Length
                 vStream = vHttpWebRequest.GetRequestStream()
                 vStream.Write(m_aByte, 0, m_aByte.Length)

@@ -35,7 +35,7 @@ Inherits CInfo
     m_strDelta = delta.ToString("f3",CLoggingEnvironment.m_gCLoggingEnvironmentDefault.m_vCultureInfo.NumberFormat)
 
     If m_strCat.ToLower() <> "xml" Then Return
-    m_strFn = "_" & m_strReqId & "_" & m_dt.ToString("yyyyMMddHHmmssfff") & "_" & CType(m_args, Object())(0).ToString()
+    m_strFn = "_" & m_strReqId & "_" & m_dt.ToString("yyyyMMddHHmmssfff") & "_" & m_args(0).ToString()
   End Sub
 
   Public Overridable Overloads Sub WriteFmt2StringSub(vStringBuilder As StringBuilder)
@@ -43,7 +43,7 @@ Inherits CInfo
 
     strBuf = m_strCat.ToUpper() & "{" & m_strLevel & "}"
     vStringBuilder.AppendFormat("{0:yyyy/MM/dd-HH:mm:ss:fff}|{1}|{2}|{3}|{4,-15}|{5}|", m_dt, m_sessionId, m_strReqId, m_strDelta, strBuf, m_strLoc)
-    vStringBuilder.AppendFormat(m_strFrmt, CType(m_args, Object()))
+    vStringBuilder.AppendFormat(m_strFrmt, m_args)
   End Sub
 
 End Class

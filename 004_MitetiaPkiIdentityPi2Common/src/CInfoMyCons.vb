@@ -13,7 +13,7 @@ Inherits CInfoMy
 
     strBuf = m_strCat.ToUpper() & "{" & m_strLevel & "}"
     vStringBuilder.AppendFormat("{0:yyyy/MM/dd-HH:mm:ss:fff}|{1}|{2}|", m_dt, strBuf, m_strLoc)
-    vStringBuilder.AppendFormat(m_strFrmt, CType(m_args, Object()))
+    vStringBuilder.AppendFormat(m_strFrmt, m_args)
   End Sub
 
 End Class

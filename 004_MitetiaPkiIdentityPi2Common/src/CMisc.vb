@@ -340,7 +340,7 @@ Public Class CMisc
     If vX509Certificate2 Is Nothing OrElse vX509Certificate2.HasPrivateKey = False Then Throw New Exception("no certificate or no private key")
 
     vRSACryptoServiceProvider = CType(vX509Certificate2.PrivateKey, RSACryptoServiceProvider)
-    aByteHash = vUTF8Encoding.GetBytes($"{DateTime.Now.ToString("yyyy/MM/dd-HH:mm:ss", Globalization.CultureInfo.InvariantCulture)}${ CStr(strData)}")
+    aByteHash = vUTF8Encoding.GetBytes($"{DateTime.Now.ToString("yyyy/MM/dd-HH:mm:ss", Globalization.CultureInfo.InvariantCulture)}${strData}")
     ReDim abyte(CInt(4 + vRSACryptoServiceProvider.KeySize / 8 - 1))
     abyte0 = BitConverter.GetBytes(CInt(vRSACryptoServiceProvider.KeySize / 8))
     nIdx = 0

@@ -84,7 +84,7 @@ Public Class bfLoggingAiTrace
   End Sub
 
   Sub WriteFmt2String(vbfLogging As bfLogging) Implements ILoggingFormat.WriteFmt2String
-    Me.m_vStringBuilder.AppendFormat(m_vCInfo.m_strFrmt, CType(m_vCInfo.m_args, Object()))
+    Me.m_vStringBuilder.AppendFormat(m_vCInfo.m_strFrmt, m_vCInfo.m_args)
   End Sub
 
 

@@ -26,7 +26,7 @@ Public Class bfLoggingSmtpMy
     
     Me.m_vStringBuilder.AppendFormat("When:{0:yyyy/MM/dd-HH:mm:ss:fff}{1}Where:{2}{3}",
       Me.m_vCInfo.m_dt, vbNewLine, Me.m_vCInfo.m_strLoc, vbNewLine)
-    Me.m_vStringBuilder.AppendFormat(vbfLogging.m_vCInfo.m_strFrmt, CType(m_vCInfo.m_args, Object()))
+    Me.m_vStringBuilder.AppendFormat(vbfLogging.m_vCInfo.m_strFrmt, m_vCInfo.m_args)
   End Sub
 
 
