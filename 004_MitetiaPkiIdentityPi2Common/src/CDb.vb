@@ -58,8 +58,7 @@ Public Class CDb
         End Try
         ' Open always makes a new command, so command text, type and parameters start empty
         ' after each Open.
-        Dim m_vSqlCommand As SqlCommand = Me.m_vSqlConnection.CreateCommand()
-        Me.m_vSqlCommand = m_vSqlCommand
+        Me.m_vSqlCommand = Me.m_vSqlConnection.CreateCommand()
         Me.m_vSqlCommand.CommandTimeout = 60
     End Sub
 
@@ -148,8 +147,7 @@ Public Class CDb
                     ' The upper bound is FieldCount - 1, so the array holds FieldCount
                     ' elements.
                     objs = New [Object](Me.m_vSqlDataReader.FieldCount - 1) {}
-                    Dim fieldCount As Integer = Me.m_vSqlDataReader.FieldCount - 1
-                    For i As Integer = 0 To fieldCount
+                    For i As Integer = 0 To Me.m_vSqlDataReader.FieldCount - 1
                         objs(i) = Me.m_vSqlDataReader.GetName(i)
                     Next
 
@@ -216,8 +214,7 @@ Public Class CDb
                     If (Me.m_vArrayListCol Is Nothing) Then
                         Me.m_vArrayListCol = New ArrayList()
                         objs = New [Object](Me.m_vSqlDataReader.FieldCount - 1) {}
-                        Dim fieldCount As Integer = Me.m_vSqlDataReader.FieldCount - 1
-                        For i As Integer = 0 To fieldCount
+                        For i As Integer = 0 To Me.m_vSqlDataReader.FieldCount - 1
                             objs(i) = Me.m_vSqlDataReader.GetName(i)
                         Next
                         Me.m_vArrayListCol.Add(objs)
@@ -390,8 +387,7 @@ Public Class CDb
                     Case Else
                         ' Rejoins VarChar values that contain "/", e.g. "note/s/a/b" gives @note =
                         ' "a/b".
-                        Dim count As Integer = astrPart.Count() - 1
-                        For i As Integer = 3 To count
+                        For i As Integer = 3 To astrPart.Count() - 1
                             astrPart(2) = astrPart(2) + String.Format("/{0}", astrPart(i))
                         Next
                         vSqlDbType = SqlDbType.VarChar

@@ -124,7 +124,6 @@ Public Class CHttp
         Dim i As Integer
         Dim strMsg, strProxy As String
         Dim vStream As IO.Stream = Nothing
-        vStream = Nothing
         Dim vHttpWebRequest As HttpWebRequest = Nothing
         m_strEx = ""
         Try
