@@ -363,26 +363,17 @@ Public Class CDb
                         vSqlDbType = SqlDbType.Bit
                         If (astrPart(2) <> "!0") Then
                             obj = CInt(astrPart(2))
-                            Exit Select
-                        Else
-                            Exit Select
                         End If
                     Case "dt"
                         vSqlDbType = SqlDbType.DateTime
                         If (astrPart(2) <> "!0") Then
                             ' DateTime.Parse uses the current culture.
                             obj = DateTime.Parse(astrPart(2))
-                            Exit Select
-                        Else
-                            Exit Select
                         End If
                     Case "i"
                         vSqlDbType = SqlDbType.Int
                         If (astrPart(2) <> "!0") Then
                             obj = CInt(astrPart(2))
-                            Exit Select
-                        Else
-                            Exit Select
                         End If
                     Case Else
                         ' Rejoins VarChar values that contain "/", e.g. "note/s/a/b" gives @note =
@@ -393,9 +384,6 @@ Public Class CDb
                         vSqlDbType = SqlDbType.VarChar
                         If (astrPart(2) <> "!0") Then
                             obj = astrPart(2)
-                            Exit Select
-                        Else
-                            Exit Select
                         End If
                 End Select
                 Me.ParamSqlSet(String.Format("@{0}", astrPart(0)), vSqlDbType, -1, obj, ParameterDirection.Input)
