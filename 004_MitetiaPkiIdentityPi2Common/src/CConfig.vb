@@ -103,15 +103,15 @@ Public Class CConfig
             End If
 
             ' m_gstrUrl is set by gLoadMain, so gLoadMain must run before any remote download.
-            Dim b As String = http.Exchange("", String.Format("{0}/{1}", m_gstrUrl, strFn))
+            Dim strXml As String = http.Exchange("", String.Format("{0}/{1}", m_gstrUrl, strFn))
 
             Dim xmlDocument As New XmlDocument()
             ' The text is parsed before it is cached, so only well-formed XML reaches the
             ' cache.
-            xmlDocument.LoadXml(b)
+            xmlDocument.LoadXml(strXml)
             bfLogging.Write("CConfig::gLoad", "", "OK downloaded")
             xmlElement = xmlDocument.DocumentElement
-            CConfig.gCacheWrite(strCacheFn, b)
+            CConfig.gCacheWrite(strCacheFn, strXml)
         Catch ex As Exception
             bfLogging.Write("CConfig::gLoad", "{e}", String.Format("e={0} stack=[{1}]", ex.Message, ex.StackTrace))
             ' Any download or parse error falls back to the cached copy. The result is Nothing
