@@ -46,7 +46,7 @@ Public Class CWsSrvAsmx
     End Function
 
     '***** catch le eccezioni (CError or Exception) e le trasforma in eccezzioni SOAP
-    Public Shared Sub ThrowSoapException1(ByVal strMess As String)
+    Public Shared Sub ThrowSoapException(ByVal strMess As String)
         Dim vXmlDocument As New Xml.XmlDocument
         Dim vXmlNode As Xml.XmlNode = vXmlDocument.CreateNode(Xml.XmlNodeType.Element,
             SoapException.DetailElementName.Name, SoapException.DetailElementName.Namespace)
