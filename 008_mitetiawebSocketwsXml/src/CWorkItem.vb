@@ -183,8 +183,8 @@ Public Class CWin32
 
     Public Shared Function MAKELONG(ByVal l As Int16, ByVal h As Int16) As Int32
         Dim v As Int32 = h
-        ' WM_CLOSE is &H10, so this shifts by 16: h=1, l=2 gives &H10002.
-        v = v << WM_CLOSE
+        ' h=1, l=2 gives &H10002.
+        v = v << 16
         ' A negative l is sign-extended, so the Or also fills the high word.
         v = v Or l
         MAKELONG = v
