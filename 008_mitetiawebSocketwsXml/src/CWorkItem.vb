@@ -176,7 +176,7 @@ Public Class CWin32
     Public Const BM_CLICK As Integer = &HF5
 
     Public Const WM_KEYDOWN As Integer = &H100
-    Public Const WM_KEYDUP As Integer = &H101
+    Public Const WM_KEYUP As Integer = &H101
     Public Const WM_CHAR As Integer = &H102
     Public Const WM_LBUTTONDOWN As Integer = &H201
     Public Const WM_LBUTTONUP As Integer = &H202
