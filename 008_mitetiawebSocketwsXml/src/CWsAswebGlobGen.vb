@@ -151,11 +151,11 @@ Public Class CWsAswebGlobGen
     Dim iRet As Integer
 
     Try
-      iRet = GetExtendedTcpTable(hrPointer, iSize, False, 2, vE_TCP_TABLE_CLASS, 0)
-      If iRet <> 122 Then Throw New Exception(String.Format(
+      iRet = GetExtendedTcpTable(hrPointer, iSize, False, AF_INET, vE_TCP_TABLE_CLASS, 0)
+      If iRet <> ERROR_INSUFFICIENT_BUFFER Then Throw New Exception(String.Format(
           "GetExtendedTcpTable 1 error {0}", Marshal.GetLastWin32Error.ToString))
       hrPointer = Marshal.AllocHGlobal(iSize)
-      iRet = GetExtendedTcpTable(hrPointer, iSize, False, 2, vE_TCP_TABLE_CLASS, 0)
+      iRet = GetExtendedTcpTable(hrPointer, iSize, False, AF_INET, vE_TCP_TABLE_CLASS, 0)
       If iRet <> 0 Then Throw New Exception(String.Format(
           "GetExtendedTcpTable 2 error {0}", Marshal.GetLastWin32Error.ToString))
 
@@ -194,7 +194,7 @@ Public Class CWsAswebGlobGen
     strUser = "NA"
     cIdentity = Nothing
     Try
-      OpenProcessToken(vProcess.Handle, 8, hToken)
+      OpenProcessToken(vProcess.Handle, TOKEN_QUERY, hToken)
       cIdentity = New WindowsIdentity(hToken)
       strSid = cIdentity.User.Value
       strUser = cIdentity.Name
