@@ -142,7 +142,7 @@ Public Class CWsAswebGlobGen
   ''' <returns>array((port0, pid0), ...)</returns>
   Public Shared Function gfTcpPortGetAll(vE_TCP_TABLE_CLASS As CWin32.E_TCP_TABLE_CLASS, ByVal iPid As Integer, ByVal iSocket As Integer) As Object()
     Dim hrPointer As IntPtr
-    Dim vPtr2 As IntPtr
+    Dim vPtrRow As IntPtr
     Dim iRowCount As Integer
     Dim aTcpPort As Object() = New Object() {}
     Dim sPort As Integer
@@ -161,19 +161,19 @@ Public Class CWsAswebGlobGen
 
       iRowCount = Marshal.ReadInt32(hrPointer)
       If iRowCount = 0 Then Throw New Exception("GetExtendedTcpTable returns 0 rows")
-      vPtr2 = hrPointer + 12
+      vPtrRow = hrPointer + 12
 
       For i As Integer = 0 To iRowCount - 1
-        sPort = Marshal.ReadInt32(vPtr2)
+        sPort = Marshal.ReadInt32(vPtrRow)
         sPort = ((sPort And &HFF) << 8) + ((sPort And &HFF00) >> 8) ' convert big to little endian
-        sPid = Marshal.ReadInt32(vPtr2, 12)
+        sPid = Marshal.ReadInt32(vPtrRow, 12)
         If (iPid < 0 OrElse iPid = sPid) AndAlso (iSocket < 0 OrElse iSocket = sPort) Then
 
           ReDim Preserve aTcpPort(0 To aTcpPort.Length)
           aTcpPort.SetValue(New Object() {sPort, sPid}, aTcpPort.Length - 1)
         End If
 
-        vPtr2 += 24
+        vPtrRow += 24
       Next
 
       Array.Sort(aTcpPort, Function(ByVal x, ByVal y) (x(0) - y(0)))
