@@ -386,9 +386,8 @@ Public Class CWsAsWebSessPkgCieExch
     hwnd = CWin32.FindWindowA(lpClassName, lpWindowName)
     hwnd = CWin32.FindWindowExA(hwnd, 0, "TAsWebButtonPanelEx", "")
     hwnd = CWin32.FindWindowExA(hwnd, 0, "TAsWebButtonEx", "Annuler")
-    ' 245 is BM_CLICK. It presses the "Annuler" button of the explorer window titled with the
-    ' caller's office id.
-    CWin32.SendMessageA(hwnd, 245, 0, 0)
+    ' Presses the "Annuler" button of the explorer window titled with the caller's office id.
+    CWin32.SendMessageA(hwnd, CWin32.BM_CLICK, 0, 0)
   End Sub
 
 
