@@ -28,7 +28,7 @@ Public Class CWebSocketServer
 				s = 0
 			End If
 			CWsAsWeb.m_gbyWndType = CByte(s)
-			CWsAsWeb.m_gbLaunch = CBool(IIf(Me.Config.Options("bLaunch") = "1", True, False))
+			CWsAsWeb.m_gbLaunch = Me.Config.Options("bLaunch") = "1"
 			' If the key is absent, GetValue returns Nothing and CStr gives "", which leaves
 			' m_gbMwNew False.
 			s = CStr(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\WOW6432Node\Mitetia\Middleware\Server\Engine\AuthProxy\", "bMwNew", "0"))

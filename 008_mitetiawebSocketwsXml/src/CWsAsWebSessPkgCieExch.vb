@@ -442,7 +442,7 @@ Public Class CWsAsWebSessPkgCieExch
       If attr IsNot Nothing Then m_gvExplorer.TypePolicyCode = attr.Value
       attr = info.GetAttributeNode("Multi")
       ' Multi is set only when the value equals 1; any other number clears it.
-      If attr IsNot Nothing Then m_gvExplorer.Multi = If(attr.Value = 1, True, False)
+      If attr IsNot Nothing Then m_gvExplorer.Multi = attr.Value = 1
       attr = info.GetAttributeNode("MultiSessionId")
       If attr IsNot Nothing Then m_gvExplorer.MultiSessionId = attr.Value
 
@@ -491,7 +491,7 @@ Public Class CWsAsWebSessPkgCieExch
       If oCNode.m_vListCSubscriber.Count > 0 Then
         ' Subscribers at version 85 or above use the guid-tagged envelope, and their responses are
         ' filtered per guid in fIsForMe.
-        m_bPkgNew = If(oCNode.m_vListCSubscriber(0).m_iGoblinsVers >= 85, True, False)
+        m_bPkgNew = oCNode.m_vListCSubscriber(0).m_iGoblinsVers >= 85
         bOk = True
         Exit Do
       Else
