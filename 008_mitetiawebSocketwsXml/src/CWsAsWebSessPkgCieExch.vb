@@ -90,7 +90,7 @@ Public Class CWsAsWebSessPkgCieExch
 #Region "CWsAsWebSessPkgCieExch"
 #Region "CWsAsWebSessPkgCieExch.Api"
   Public Sub fContextConfig()
-    Dim regVal As String
+    Dim strVal As String
     Dim info As AsWeb.Config = New AsWeb.Config
     Dim isSso As Boolean
     Dim userInfo As String
@@ -99,9 +99,9 @@ Public Class CWsAsWebSessPkgCieExch
     Dim u As String
 
     userInfo = ""
-    regVal = hlpGetAttrVal("a:info/@bSso")
+    strVal = hlpGetAttrVal("a:info/@bSso")
     ' Only "1" adds the SSO user attributes.
-    isSso = (regVal = "1")
+    isSso = (strVal = "1")
 
     If isSso Then
       uc = ""
@@ -113,11 +113,11 @@ Public Class CWsAsWebSessPkgCieExch
                                uc, us, u, info.Language)
     End If
 
-    regVal = String.Format("ctxClass=""{0}"" bCtxRunning=""{1}"" bGoblins=""{2}"" browser=""{3}"" url=""{4}""{5}",
+    strVal = String.Format("ctxClass=""{0}"" bCtxRunning=""{1}"" bGoblins=""{2}"" browser=""{3}"" url=""{4}""{5}",
       info.ContextObject, If(info.ContextRunning, 1, 0),
       gContExchMsg()(0), gContExchMsg()(1), gContExchMsg()(2), userInfo)
 
-    m_vStringBuilderResParam.AppendFormat("<info {0}/>", regVal)
+    m_vStringBuilderResParam.AppendFormat("<info {0}/>", strVal)
   End Sub
 
 
@@ -145,17 +145,17 @@ Public Class CWsAsWebSessPkgCieExch
 
 
   Public Sub fContextStateInit()
-    Dim strRegVal As String
+    Dim strGuidSess As String
     Dim contextMsg As String()
 
     Dim oNode As XmlNode
 
     m_strGuid = ""
     ' "NA" means no session id was supplied.
-    strRegVal = "NA"
+    strGuidSess = "NA"
 
     oNode = m_vXmlElement.SelectSingleNode("a:query/@guidSess", m_vXmlNamespaceManager)
-    If oNode IsNot Nothing Then strRegVal = oNode.Value
+    If oNode IsNot Nothing Then strGuidSess = oNode.Value
 
     contextMsg = gContExchMsg()
 
@@ -167,7 +167,7 @@ Public Class CWsAsWebSessPkgCieExch
       m_vAs2Context = New AS2COMCONTEXTLib.As2Context
       gLog.Write("CWsAsWebSessPkgCieExch::fContextStateInit", "", "As2Context new E")
 
-      If strRegVal <> "NA" Then
+      If strGuidSess <> "NA" Then
         Try
           ReDim arrInts1(0)
           Dim vCOMInterface As IDispatch
@@ -175,7 +175,7 @@ Public Class CWsAsWebSessPkgCieExch
           vCOMInterface = m_vAs2Context
           If Not vCOMInterface.GetIDsOfNames(guidNull, New String() {"SessionSet"}, 1, &H800, arrInts1) < 0 Then
             gLog.Write("CWsAsWebSessPkgCieExch::fContextStateInit", "", "As2Context SessionSet B")
-            m_vAs2Context.SessionSet(strRegVal)
+            m_vAs2Context.SessionSet(strGuidSess)
             gLog.Write("CWsAsWebSessPkgCieExch::fContextStateInit", "", "As2Context SessionSet E")
           End If
         Catch ex As Exception
@@ -193,7 +193,7 @@ Public Class CWsAsWebSessPkgCieExch
       ' In bus mode no COM object exists, so the guid is just a fresh identifier for matching
       ' responses.
       m_strGuid = Guid.NewGuid.ToString
-      contextMsgPostQueryWait("init", String.Format(" guidSess=""{0}""", System.Security.SecurityElement.Escape(strRegVal)), "")
+      contextMsgPostQueryWait("init", String.Format(" guidSess=""{0}""", System.Security.SecurityElement.Escape(strGuidSess)), "")
     End If
 
     m_vStringBuilderResParam.AppendFormat("<response guid=""{0}""/>", m_strGuid)
