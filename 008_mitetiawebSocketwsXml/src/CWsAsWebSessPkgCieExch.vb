@@ -159,7 +159,7 @@ Public Class CWsAsWebSessPkgCieExch
 
     contextMsg = gContExchMsg()
 
-    Dim arrInts1 As Integer()
+    Dim aiDispId As Integer()
     Dim guidNull As Guid
 
     If contextMsg(0) = 0 Then
@@ -169,11 +169,11 @@ Public Class CWsAsWebSessPkgCieExch
 
       If strGuidSess <> "NA" Then
         Try
-          ReDim arrInts1(0)
+          ReDim aiDispId(0)
           Dim vCOMInterface As IDispatch
 
           vCOMInterface = m_vAs2Context
-          If Not vCOMInterface.GetIDsOfNames(guidNull, New String() {"SessionSet"}, 1, &H800, arrInts1) < 0 Then
+          If Not vCOMInterface.GetIDsOfNames(guidNull, New String() {"SessionSet"}, 1, &H800, aiDispId) < 0 Then
             gLog.Write("CWsAsWebSessPkgCieExch::fContextStateInit", "", "As2Context SessionSet B")
             m_vAs2Context.SessionSet(strGuidSess)
             gLog.Write("CWsAsWebSessPkgCieExch::fContextStateInit", "", "As2Context SessionSet E")
