@@ -574,7 +574,6 @@ Public Class CWsAsWebSessPkgCieExch
     ' matches any waiter.
     If Not m_bPkgNew Then Return True
 
-    xmlDoc = New XmlDocument
     xmlDoc.LoadXml(vCMsg.m_strBody)
     strGuid = xmlDoc.DocumentElement.GetAttribute("guid")
 
