@@ -37,8 +37,7 @@ Public Class CWsAsWeb
 			Case 0
 				hwnd = 0
 			Case 1
-				Dim hw As IntPtr = CWin32.GetConsoleWindow()
-				hwnd = CType(hw, Integer)
+				hwnd = CType(CWin32.GetConsoleWindow(), Integer)
 			Case 2 'window associated with process
 				' Relies on m_vProcess having been set when the session connected.
 				vCWebSocketSession = DirectCast(vCWsSrv.m_vdgfCreateObject("CWebSocketSession"), CWebSocketSession)
