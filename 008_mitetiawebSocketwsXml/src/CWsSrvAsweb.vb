@@ -36,7 +36,7 @@ Public Class CWsSrvAsweb
 		strVal = m_vXmlElement.GetAttribute("goblVers")
 		If strVal <> "" Then
 			' Expects "major.minor". Without a dot, vact(1) is out of range.
-			vact = strVal.Split(CType(".", Char))
+			vact = strVal.Split("."c)
 			' Packs major into the high 16 bits, e.g. "3.2" gives 3*65536+2 = 196610.
 			m_iGoblinsVers = CInt(CDbl(vact(0)) * (2 ^ 16) + CDbl(vact(1)))
 		End If
