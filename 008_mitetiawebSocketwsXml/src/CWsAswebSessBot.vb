@@ -75,7 +75,7 @@ Public Class CWsAswebSessBot
 		If i < strBotCmd.Length Then strBotArgs = strBotCmd.Substring(i)
 		Dim strBotExeFilespec As String = strBotCmd.Substring(0, i)
 
-		Dim botProcess As Diagnostics.Process = Diagnostics.Process.GetCurrentProcess()
+		Dim vProcessCurrent As Diagnostics.Process = Diagnostics.Process.GetCurrentProcess()
 		' Six checks at most, iDetectWaitMs apart. The bot is started once, when the first check
 		' finds it absent. The jump to l1 skips the i = 6 test, so the throw happens only when none
 		' of the six checks found it.
@@ -83,7 +83,7 @@ Public Class CWsAswebSessBot
 			Dim l = Diagnostics.Process.GetProcessesByName(strBotPname)
 			For Each pp In l
 				' A bot running in another user's session does not count.
-				If pp.SessionId = botProcess.SessionId Then GoTo l1
+				If pp.SessionId = vProcessCurrent.SessionId Then GoTo l1
 			Next
 			If i = 0 Then Diagnostics.Process.Start(strBotExeFilespec, strBotArgs)
 			If i < 5 Then Threading.Thread.Sleep(iDetectWaitMs)
