@@ -77,18 +77,18 @@ Public Class CWsAswebSessBot
 
 		Dim vProcessCurrent As Diagnostics.Process = Diagnostics.Process.GetCurrentProcess()
 		' Six checks at most, iDetectWaitMs apart. The bot is started once, when the first check
-		' finds it absent. The jump to l1 skips the i = 6 test, so the throw happens only when none
+		' finds it absent. The jump to lblFound skips the i = 6 test, so the throw happens only when none
 		' of the six checks found it.
 		For i = 0 To 5
 			Dim l = Diagnostics.Process.GetProcessesByName(strBotPname)
 			For Each pp In l
 				' A bot running in another user's session does not count.
-				If pp.SessionId = vProcessCurrent.SessionId Then GoTo l1
+				If pp.SessionId = vProcessCurrent.SessionId Then GoTo lblFound
 			Next
 			If i = 0 Then Diagnostics.Process.Start(strBotExeFilespec, strBotArgs)
 			If i < 5 Then Threading.Thread.Sleep(iDetectWaitMs)
 		Next
-l1:
+lblFound:
 		If i = 6 Then Throw New Exception(String.Format("the bot run by [{0}] cannot be detected", strBotPname))
 
 		Dim strUsers As String = CStr(My.Computer.Registry.GetValue(
@@ -100,10 +100,10 @@ l1:
 				JsonConvert.DeserializeObject(Of CUsers)(strUsers)
 		)
 
-		Dim NW0 = Date.Now
+		Dim dtNow = Date.Now
 		Dim vCUser As New CUser
 
-		vCUser.dt = NW0
+		vCUser.dt = dtNow
 		With DirectCast(m_vXmlElement.SelectSingleNode("a:info", m_vXmlNamespaceManager), Xml.XmlElement)
 			vCUser.o = .GetAttribute("o")
 			vCUser.so = .GetAttribute("so")
@@ -111,27 +111,27 @@ l1:
 				Throw New Exception("o expected")
 			End If
 
-			Dim l2 As CUser = Nothing
+			Dim vCUserEntry As CUser = Nothing
 			' Entries are keyed on the o and so pair, so repeated calls update one entry
 			' instead of adding duplicates.
-			For Each cU3 In vCUsers.users
-				If cU3.o = vCUser.o And cU3.so = vCUser.so Then
-					l2 = cU3
+			For Each vCUser_i In vCUsers.users
+				If vCUser_i.o = vCUser.o And vCUser_i.so = vCUser.so Then
+					vCUserEntry = vCUser_i
 					Exit For
 				End If
 			Next
-			If l2 Is Nothing Then
-				l2 = vCUser
-				vCUsers.users.Add(l2)
+			If vCUserEntry Is Nothing Then
+				vCUserEntry = vCUser
+				vCUsers.users.Add(vCUserEntry)
 			End If
 
-			l2.pkgId = .GetAttribute("pkgId")
-			l2.pkgUser = .GetAttribute("pkgUser")
-			l2.lang = .GetAttribute("lang")
+			vCUserEntry.pkgId = .GetAttribute("pkgId")
+			vCUserEntry.pkgUser = .GetAttribute("pkgUser")
+			vCUserEntry.lang = .GetAttribute("lang")
 
-			vCUsers.dtModif = NW0
+			vCUsers.dtModif = dtNow
 
-			l2.dt = NW0
+			vCUserEntry.dt = dtNow
 		End With
 
 		' Dates are written without an offset, in local time.
