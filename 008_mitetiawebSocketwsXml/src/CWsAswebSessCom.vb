@@ -258,13 +258,13 @@ ESTRAS:
             Throw New Exception("ps element expected")
         End If
         If m_vObjectInstance Is Nothing Then
-            strProgId = (node).GetAttribute("progId")
+            strProgId = node.GetAttribute("progId")
             If strProgId = "" Then
                 Throw New Exception("empty progId")
             End If
         End If
 
-        strF = (node).GetAttribute("f")
+        strF = node.GetAttribute("f")
         If strF = "" Then
             Throw New Exception("empty f")
         End If
@@ -282,7 +282,7 @@ ESTRAS:
                 aP(i) = New CParam
                 node = nodes(i)
 
-                strEl = (node).GetAttribute("n")
+                strEl = node.GetAttribute("n")
                 If strEl <> "" Then
                     aP(i).m_strName = strEl
                 Else
@@ -292,7 +292,7 @@ ESTRAS:
                         aP(i).m_strName = "p" & i
                     End If
                 End If
-                strEl = (node).GetAttribute("t")
+                strEl = node.GetAttribute("t")
                 If strEl = "" Then
                     strEl = "s"
                 End If
@@ -301,7 +301,7 @@ ESTRAS:
                 End If
                 aP(i).m_strType = strEl
 
-                strEl = (node).GetAttribute("d")
+                strEl = node.GetAttribute("d")
                 If strEl = "o" Then
                     aP(i).m_bOut = True
                 End If
