@@ -364,10 +364,10 @@ SEGNALE:
 
     Sub fExchange()
         'exchange
-        Dim o2 As Object()
-        o2 = fInterfaceGet("a:ps/@guid", False)
-        m_vType = o2(1)(0)
-        m_vObjectInstance = o2(1)(1)
+        Dim av As Object()
+        av = fInterfaceGet("a:ps/@guid", False)
+        m_vType = av(1)(0)
+        m_vObjectInstance = av(1)(1)
 
         fCreateExchRelease()
     End Sub
