@@ -187,8 +187,8 @@ ESTRAS:
             Dim nameDll As String = strProgId.Substring(0, strProgId.LastIndexOf("."c))
             nameDll = String.Format("{0}\{1}.dll", strPathVer, nameDll)
             bfLogging.Write("CWsAswebSessCom::fCreate", "", String.Format("loading assembly {0}", nameDll))
-            Dim CAssembly = System.Reflection.Assembly.LoadFrom(nameDll)
-            m_vType = CAssembly.GetType(strNamespaceClassname)
+            Dim vAssembly = System.Reflection.Assembly.LoadFrom(nameDll)
+            m_vType = vAssembly.GetType(strNamespaceClassname)
         Else
             bfLogging.Write("CWsAswebSessCom::fCreate", "", String.Format("loading assembly through COM {0}", strProgId))
             Try
