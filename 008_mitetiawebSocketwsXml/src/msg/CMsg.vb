@@ -62,7 +62,7 @@ Namespace msg
         Public Function getListCSubscr() _
         As List(Of CSubscr)
 
-            Dim l0 As New List(Of CSubscr)
+            Dim vListCSubscr As New List(Of CSubscr)
 
             Dim bNodeIsParent = False
             Dim vCNode_i = m_vCNode
@@ -84,7 +84,7 @@ Namespace msg
                             If m_strAudience.IndexOf(vCSubscr.m_strWho) < 0 Then Continue For
                         End If
 
-                        l0.Add(vCSubscr)
+                        vListCSubscr.Add(vCSubscr)
 
                     End If
 
@@ -95,7 +95,7 @@ Namespace msg
 
             End While
 
-            Return l0
+            Return vListCSubscr
 
         End Function
 
