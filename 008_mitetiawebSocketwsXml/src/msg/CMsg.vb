@@ -90,7 +90,7 @@ Namespace msg
 
                 Next
 
-                vCNode_i = vCNode_i.m_vCMsgNodeParent
+                vCNode_i = vCNode_i.m_vCNodeParent
                 bNodeIsParent = True
 
             End While

@@ -25,7 +25,7 @@ Namespace msg
         Friend m_vListCMsg As New List(Of CMsg)
         Friend m_vListCSubscriber As New List(Of CSubscr)
         Friend m_vListCNodeChild As New List(Of CNode)
-        Friend m_vCMsgNodeParent As CNode
+        Friend m_vCNodeParent As CNode
         Friend m_strName As String
         Friend m_strUrn As String
         Friend m_iTtlSec As Integer = TTL_SEC_DEFAULT
@@ -34,7 +34,7 @@ Namespace msg
         ''' A new node takes the ttl of its parent.
         ''' </summary>
         Friend Sub New(vCNodeParent As CNode, strName As String)
-            m_vCMsgNodeParent = vCNodeParent
+            m_vCNodeParent = vCNodeParent
             m_strName = strName
             m_strUrn = strName
             If vCNodeParent Is Nothing Then Return
@@ -269,7 +269,7 @@ Namespace msg
                 Dim vCNode = gfNodeCheck(strUrn)
                 If vCNode Is m_gvCNodeRoot Then Throw New Exception("the root node cannot be deleted")
                 gNodeDrop(vCNode)
-                vCNode.m_vCMsgNodeParent.m_vListCNodeChild.Remove(vCNode)
+                vCNode.m_vCNodeParent.m_vListCNodeChild.Remove(vCNode)
             End SyncLock
             v.m_vStringBuilderResParam.AppendFormat("<node urn=""{0}""/>", SecurityElement.Escape(strUrn))
         End Sub
