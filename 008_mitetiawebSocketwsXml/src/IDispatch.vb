@@ -4,16 +4,16 @@ Imports System.Reflection
 
 ''' <summary>
 ''' This interface provides access to properties and methods exposed by an Automation object.
-''' The name &lt; strong&gt; IDispatch &lt; /strong&gt; is short for "Interface of a Dispatch
-''' Type." The &lt; strong&gt; IDispatch &lt; /strong&gt; interface is for COM programming languages
+''' The name IDispatch is short for "Interface of a Dispatch
+''' Type." The IDispatch interface is for COM programming languages
 ''' or object browsers that do not use a virtual function table. For OLE Automation
-''' &lt; em&gt; controllers &lt; /em&gt; that do use the interface pointer to the object's VFT,
-''' &lt; strong&gt; IDispatch &lt; /strong&gt; provides no advantages. For OLE Automation
-''' &lt; em&gt; objects &lt; /em&gt;, on the other hand, &lt; strong&gt; IDispatch &lt; /strong&gt; is usually
+''' controllers that do use the interface pointer to the object's VFT,
+''' IDispatch provides no advantages. For OLE Automation
+''' objects, on the other hand, IDispatch is usually
 ''' implemented so that the object exposes its member information without requiring
-''' a special browser or other means. Automation clients use &lt; strong&gt; IDispatch &lt; /strong&gt;
+''' a special browser or other means. Automation clients use IDispatch
 ''' only if the object's vtable is not available to them.
-''' &lt; para &gt;The text below is directly quoted from the Platform SDK documentation.&lt; /para &gt;&lt; /summary &gt;
+''' <para>The text below is directly quoted from the Platform SDK documentation.</para></summary>
 <ComImport()> <Guid("00020400-0000-0000-C000-000000000046")> <InterfaceType(ComInterfaceType.InterfaceIsIUnknown)> Public Interface IDispatch
     ''' <param name="Count"> [out]  Pointer to the location where the number of type information
     ''' interfaces provided by the object is to be returned.
