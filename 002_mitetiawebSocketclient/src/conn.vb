@@ -31,7 +31,7 @@ Public MustInherit Class CConn
     Friend Const STR_REG As String =
         "HKEY_LOCAL_MACHINE\Software\mitetia\middleware\server\webSocket"
 
-    Friend Shared m_gaCConnGob() As CConnGlob
+    Friend Shared m_gaCConnGlob() As CConnGlob
     Friend Shared m_gvSemaphore As System.Threading.Semaphore
     Friend Shared m_gvSemaphoreOpen As New System.Threading.SemaphoreSlim(1, 1)
 
@@ -278,7 +278,7 @@ Public MustInherit Class CConn
                 m_gHashtableNp2Tcp(vXmlElementHandler.GetAttribute("np")) = DirectCast(vXmlElementHandler.ParentNode.ParentNode.ParentNode, XmlElement).GetAttribute("tcpPort")
             Next
             ' Upper bound is POOL_N - 1, so this gives 10 slots.
-            m_gaCConnGob = New CConnGlob(POOL_N - 1) {}
+            m_gaCConnGlob = New CConnGlob(POOL_N - 1) {}
             m_gvSemaphore = New System.Threading.Semaphore(POOL_N, POOL_N)
             m_gbInit = True
             m_gvCLoggingEnvironment.WriteFmt("CConn::gInit", "", "DONE")

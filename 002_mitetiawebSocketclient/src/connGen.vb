@@ -74,16 +74,16 @@ Implements IConnGen
                 ' Selection order: a connected connection on the same port wins at once; otherwise
                 ' the first new or START connection; otherwise the first connected one on another
                 ' port. Busy connections and other states are skipped.
-                For i As Integer = 0 To CConn.m_gaCConnGob.Count - 1
+                For i As Integer = 0 To CConn.m_gaCConnGlob.Count - 1
 
                     ' get a unsed connexion
-                    vCConnGlobPool = CConn.m_gaCConnGob(i)
+                    vCConnGlobPool = CConn.m_gaCConnGlob(i)
                     If vCConnGlobPool Is Nothing Then
                         ' alloc a new connexion
                         vCConnGlobPool = New CConnGlob("connGen")
                         ' Every empty slot met before the loop ends is filled, so one scan can
                         ' grow the pool by several connections.
-                        CConn.m_gaCConnGob(i) = vCConnGlobPool
+                        CConn.m_gaCConnGlob(i) = vCConnGlobPool
 
                         ' select the first unconnected, not the first connected
                         If vCConnGlob Is Nothing OrElse vCConnGlob.m_vE_STATE = CConn.E_STATE.CONNECTED Then
