@@ -23,13 +23,13 @@ Friend Class CConnSessPkgCieExch
     Public Sub contextStateInit()
 
         ' In VB, Nothing equals "", so an unset session id also leaves out guidSess.
-        Dim strRes1 As String = xmlQuery(m_strNs,
-                                         "fContextStateInit",
-                                         String.Format("<query{0}/>",
-                                                       If(m_strSessId = "", "", String.Format(" guidSess=""{0}""",
-                                                                                             m_strSessId))))
-        strRes1 = Task.Run(Function() fReq(strRes1)).Result
-        ' Reads m_vXmlElementRes, not strRes1, so it must follow the blocking call.
+        Dim strRes As String = xmlQuery(m_strNs,
+                                        "fContextStateInit",
+                                        String.Format("<query{0}/>",
+                                                      If(m_strSessId = "", "", String.Format(" guidSess=""{0}""",
+                                                                                            m_strSessId))))
+        strRes = Task.Run(Function() fReq(strRes)).Result
+        ' Reads m_vXmlElementRes, not strRes, so it must follow the blocking call.
         m_strConnId = m_vXmlElementRes.SelectSingleNode("a:response/@guid", m_vXmlNamespaceManager).Value
     End Sub
 
@@ -37,35 +37,35 @@ Friend Class CConnSessPkgCieExch
 
         ' With no opened context, nothing is sent.
         If (m_strConnId = "") Then Return
-        Dim strRes1 As String = xmlQuery(m_strNs,
-                                         "fContextStateQuit",
-                                         String.Format("<query guid=""{0}""/>",
-                                                       m_strConnId))
-        strRes1 = Task.Run(Function() fReq(strRes1)).Result
+        Dim strRes As String = xmlQuery(m_strNs,
+                                        "fContextStateQuit",
+                                        String.Format("<query guid=""{0}""/>",
+                                                      m_strConnId))
+        strRes = Task.Run(Function() fReq(strRes)).Result
     End Sub
 
     Public Sub contextStateReset()
 
-        Dim strRes1 As String = xmlQuery(m_strNs,
-                                         "fContextReset",
-                                         String.Format("<query{0}/>",
-                                                       If(m_strConnId = "", "", String.Format(" guid=""{0}""",
-                                                                                             m_strConnId))))
-        strRes1 = Task.Run(Function() fReq(strRes1)).Result
+        Dim strRes As String = xmlQuery(m_strNs,
+                                        "fContextReset",
+                                        String.Format("<query{0}/>",
+                                                      If(m_strConnId = "", "", String.Format(" guid=""{0}""",
+                                                                                            m_strConnId))))
+        strRes = Task.Run(Function() fReq(strRes)).Result
     End Sub
 
     Public Function fContextStateQuery(strReq As String) As String
 
         ' With no open context, the call uses fContextInitQueryQuit and sends no guid attribute.
         Dim strMethod As String = If(m_strConnId = "", "fContextInitQueryQuit", "fContextStateQuery")
-        Dim strRes1 As String = xmlQuery(m_strNs,
-                                         strMethod,
-                                         String.Format("<query{0}><![CDATA[{1}]]></query>",
-                                                       If(m_strConnId = "", "", String.Format(" guid=""{0}""",
-                                                                                             m_strConnId)),
-                                                       strReq)
-                                         )
-        strRes1 = Task.Run(Function() fReq(strRes1)).Result
+        Dim strRes As String = xmlQuery(m_strNs,
+                                        strMethod,
+                                        String.Format("<query{0}><![CDATA[{1}]]></query>",
+                                                      If(m_strConnId = "", "", String.Format(" guid=""{0}""",
+                                                                                            m_strConnId)),
+                                                      strReq)
+                                        )
+        strRes = Task.Run(Function() fReq(strRes)).Result
         Return m_vXmlElementRes.SelectSingleNode("a:response/text()", m_vXmlNamespaceManager).Value
     End Function
 

@@ -12,10 +12,10 @@ Friend Class CConnSessSso
     ''' </summary>
     Public Function fEcho(strReq As String) As String
 
-        Dim strRes1 As String = xmlQuery(m_strNs,
-                                         "fEcho",
-                                         strReq)
-        strRes1 = Task.Run(Function() fReq(strRes1)).Result
+        Dim strRes As String = xmlQuery(m_strNs,
+                                        "fEcho",
+                                        strReq)
+        strRes = Task.Run(Function() fReq(strRes)).Result
         Return m_vXmlElementRes.InnerText
 
     End Function
