@@ -208,7 +208,7 @@ Public MustInherit Class CConn
             Dim vXmlDocument As XmlDocument = New XmlDocument
             vXmlDocument.Load(strFile)
             '
-            Dim vXmlElement As XmlElement = vXmlDocument.DocumentElement.SelectSingleNode(String.Format("/configuration/mitetia/client"))
+            Dim vXmlElement As XmlElement = vXmlDocument.DocumentElement.SelectSingleNode("/configuration/mitetia/client")
             vXmlElement = vXmlElement.SelectSingleNode("Logging/LogEntry/FileNameTemplate")
             strFile = vXmlElement.GetAttribute("name")
             Dim vProcess As Process = Process.GetCurrentProcess
@@ -418,8 +418,7 @@ Public MustInherit Class CConn
         m_vWebSocket.Send(strXml)
         ' m_iTo is in milliseconds. The default -1 makes Task.Delay wait forever, so there is
         ' no timeout.
-        Dim tasc As Task(Of Task) = Task.WhenAny(m_vTaskCompletionSource.Task, Task.Delay(m_iTo))
-        Dim vTaskDone As Task = Await tasc
+        Dim vTaskDone As Task = Await Task.WhenAny(m_vTaskCompletionSource.Task, Task.Delay(m_iTo))
         If vTaskDone IsNot m_vTaskCompletionSource.Task Then
             ' The state stays REQ, so a later fReq on this instance is rejected by the state
             ' check at the top.

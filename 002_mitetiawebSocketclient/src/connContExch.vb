@@ -287,7 +287,7 @@ Public Class connContExch
         ' Task.Run(...).Result wraps failures in AggregateException, possibly nested. The loop
         ' unwraps to the innermost message.
         While (TypeOf e Is AggregateException)
-            e = CType(e, AggregateException).InnerException
+            e = e.InnerException
         End While
 
         Call errThrow(e.Message)
