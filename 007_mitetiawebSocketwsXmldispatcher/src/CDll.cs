@@ -24,9 +24,9 @@ namespace mitetia.webSocket.wsXml.dispatcher {
         /// These stay null until init runs, so exchange, process and term must not be called before
         /// init.
         /// </summary>
-        public CDll.dgexp_Exchange m_dgdgexp_Exchange = null;
+        public CDll.dgexp_Exchange m_dgexp_Exchange = null;
         public CDll.dgexp_Init m_dgexp_Init = null;
-        public CDll.dgexp_Term m_dgdgexp_Term = null;
+        public CDll.dgexp_Term m_dgexp_Term = null;
         public CDll.dgRealloc m_dgRealloc = null;
         #endregion
 
@@ -54,7 +54,7 @@ namespace mitetia.webSocket.wsXml.dispatcher {
                 // Starts with 16384 bytes of COM task memory; the native exchange may replace the
                 // block through the realloc callback given at init.
                 vCBuffer = new mitetia.webSocket.wsXml.dispatcher.CBuffer(16384);
-                ret = this.m_dgdgexp_Exchange(aByteIn, dwLenIn, ref vCBuffer.m_vIntPtr, ref dwLenOut, ref vCBuffer.m_len);
+                ret = this.m_dgexp_Exchange(aByteIn, dwLenIn, ref vCBuffer.m_vIntPtr, ref dwLenOut, ref vCBuffer.m_len);
                 // A negative return is an error and is shown as eight hex digits, so -1 appears as
                 // 0xFFFFFFFF.
                 if (ret < 0) throw new System.Exception(string.Format("exp_Exchange returned 0x{0:X8}", ret));
@@ -79,9 +79,9 @@ namespace mitetia.webSocket.wsXml.dispatcher {
             // Kept in a field so the delegate stays reachable while native code holds the function
             // pointer made from it.
             m_dgRealloc = new mitetia.webSocket.wsXml.dispatcher.CDll.dgRealloc(g_fRealloc);
-            this.m_dgdgexp_Exchange = (CDll.dgexp_Exchange)(global::System.Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(this.fptr("exp_Exchange", true), typeof(CDll.dgexp_Exchange)));
+            this.m_dgexp_Exchange = (CDll.dgexp_Exchange)(global::System.Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(this.fptr("exp_Exchange", true), typeof(CDll.dgexp_Exchange)));
             this.m_dgexp_Init = (CDll.dgexp_Init)(global::System.Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(this.fptr("exp_Init", true), typeof(CDll.dgexp_Init)));
-            this.m_dgdgexp_Term = (CDll.dgexp_Term)(global::System.Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(this.fptr("exp_Term", true), typeof(CDll.dgexp_Term)));
+            this.m_dgexp_Term = (CDll.dgexp_Term)(global::System.Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(this.fptr("exp_Term", true), typeof(CDll.dgexp_Term)));
 
             regPathSuffix = vXmlElement.GetAttribute("cp");
             if (regPathSuffix == "") regPathSuffix = "utf-8";
@@ -134,7 +134,7 @@ namespace mitetia.webSocket.wsXml.dispatcher {
             System.Threading.Tasks.Task<int> t;
             
             t = new global::System.Threading.Tasks.Task<int>(() => {
-                return m_dgdgexp_Term();
+                return m_dgexp_Term();
             });
             t.Start();
 
