@@ -75,7 +75,7 @@ namespace mitetia.webSocket.wsXml.dispatcher {
             int ret;
             global::System.Threading.Tasks.Task<int> tInit;
             
-            string regPathSuffix;
+            string str;
             // Kept in a field so the delegate stays reachable while native code holds the function
             // pointer made from it.
             m_dgRealloc = new mitetia.webSocket.wsXml.dispatcher.CDll.dgRealloc(g_fRealloc);
@@ -83,38 +83,38 @@ namespace mitetia.webSocket.wsXml.dispatcher {
             this.m_dgexp_Init = (CDll.dgexp_Init)(global::System.Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(this.fptr("exp_Init", true), typeof(CDll.dgexp_Init)));
             this.m_dgexp_Term = (CDll.dgexp_Term)(global::System.Runtime.InteropServices.Marshal.GetDelegateForFunctionPointer(this.fptr("exp_Term", true), typeof(CDll.dgexp_Term)));
 
-            regPathSuffix = vXmlElement.GetAttribute("cp");
-            if (regPathSuffix == "") regPathSuffix = "utf-8";
-            this.m_vEncoding = System.Text.Encoding.GetEncoding(regPathSuffix);
+            str = vXmlElement.GetAttribute("cp");
+            if (str == "") str = "utf-8";
+            this.m_vEncoding = System.Text.Encoding.GetEncoding(str);
 
             // Falls back to "_np" when "np" is empty. Only two namespaces map to a registry path;
             // any other value passes an empty path to exp_Init.
-            regPathSuffix = vXmlElement.GetAttribute("np");
-            if (regPathSuffix == "") regPathSuffix = vXmlElement.GetAttribute("_np");
-            switch (regPathSuffix) {
+            str = vXmlElement.GetAttribute("np");
+            if (str == "") str = vXmlElement.GetAttribute("_np");
+            switch (str) {
                 case "np:mitetia.pki.identity.pi2.sc.AsWeb":
-                    regPathSuffix = @"SOFTWARE\mitetia\middleware\server\engine\ASWeb";
+                    str = @"SOFTWARE\mitetia\middleware\server\engine\ASWeb";
                     break;
                 case "np:mitetia.pki.identity.pi2.sc.authProxy":
-                    regPathSuffix = @"SOFTWARE\mitetia\middleware\server\engine\AuthProxy";
+                    str = @"SOFTWARE\mitetia\middleware\server\engine\AuthProxy";
                     break;
                 default:
-                    regPathSuffix = "";
+                    str = "";
                     break;
             }
                         
             // The native call runs on a pool task, and this thread waits on Result. A failure
             // inside the task comes out as an AggregateException.
             tInit = new global::System.Threading.Tasks.Task<int>(() => {
-                return m_dgexp_Init(regPathSuffix, global::System.Runtime.InteropServices.Marshal.GetFunctionPointerForDelegate<CDll.dgRealloc>(m_dgRealloc));
+                return m_dgexp_Init(str, global::System.Runtime.InteropServices.Marshal.GetFunctionPointerForDelegate<CDll.dgRealloc>(m_dgRealloc));
             });
             tInit.Start();
             ret = tInit.Result;
             // Zero and positive values mean success; a negative value is logged and then thrown.
             if (ret >= 0) return;
-            regPathSuffix = string.Format("init returned 0x{0:X8}", ret);
-            this.m_vCLoggingEnvironment.Write("CDll::New", "{e}", regPathSuffix);
-            throw new global::System.Exception(regPathSuffix);
+            str = string.Format("init returned 0x{0:X8}", ret);
+            this.m_vCLoggingEnvironment.Write("CDll::New", "{e}", str);
+            throw new global::System.Exception(str);
         }
 
         /// <summary>

@@ -8,7 +8,7 @@ namespace mitetia.webSocket.wsXml.dispatcher {
         public static void gInit(string strConfig) {
             string[] p;
 
-            string strCwd;
+            string str;
 
             System.Xml.XmlDocument vXmlDocument = new global::System.Xml.XmlDocument();
 
@@ -48,18 +48,18 @@ namespace mitetia.webSocket.wsXml.dispatcher {
                 // configuration order.
                 if (m_gaCHandler[i].m_strNs == "") throw new global::System.Exception("ns is mandatory");
 
-                strCwd = eltHandler.GetAttribute("dll");
-                if (strCwd != "") {
+                str = eltHandler.GetAttribute("dll");
+                if (str != "") {
                     m_gaCHandler[i].m_bManaged = false;
-                    m_gaCHandler[i].m_vIHandler = new mitetia.webSocket.wsXml.dispatcher.CDll(strCwd, global::Mitetia.Logging.CLoggingEnvironment.m_gCLoggingEnvironmentDefault);
+                    m_gaCHandler[i].m_vIHandler = new mitetia.webSocket.wsXml.dispatcher.CDll(str, global::Mitetia.Logging.CLoggingEnvironment.m_gCLoggingEnvironmentDefault);
                 }
                 else {
-                    strCwd = eltHandler.GetAttribute("classAssembly");
-                    if (strCwd == "") throw new global::System.Exception("no dll/classAssembly");
+                    str = eltHandler.GetAttribute("classAssembly");
+                    if (str == "") throw new global::System.Exception("no dll/classAssembly");
                     m_gaCHandler[i].m_bManaged = true;
                     // classAssembly has the form "assembly,type". A value without a comma fails
                     // when p[1] is read.
-                    p = strCwd.Split(',');
+                    p = str.Split(',');
 
                     vAssembly = global::System.Reflection.Assembly.Load(p[0]);
                     vType = vAssembly.GetType(p[1]);
