@@ -58,8 +58,7 @@ namespace mitetia.webSocket.wsXml.dispatcher {
                 // A negative return is an error and is shown as eight hex digits, so -1 appears as
                 // 0xFFFFFFFF.
                 if (ret < 0) throw new System.Exception(string.Format("exp_Exchange returned 0x{0:X8}", ret));
-                // Allocates exactly dwLenOut bytes, because dwLenOut - 1 + 1 equals dwLenOut.
-                aByteOut = new byte[dwLenOut - 1 + 1];
+                aByteOut = new byte[dwLenOut];
                 global::System.Runtime.InteropServices.Marshal.Copy(vCBuffer.m_vIntPtr, aByteOut, 0, dwLenOut);
                 strOut = this.m_vEncoding.GetString(aByteOut);
             }

@@ -39,7 +39,6 @@ namespace mitetia.webSocket.wsXml.dispatcher {
         public void dgNewMessageReceived(CWebSocketSession vCWebSocketSession, string strReq) {
             string strGuid;
             string strRes;
-            var vCWsSrv = new global::Mitetia.Pki.Identity.Pi2.Common.CWsSrv();
 
             strGuid = System.Guid.NewGuid().ToString();
 
