@@ -306,7 +306,7 @@ Public Class CDb
     Public Function SpExec(ByVal strName As String, ByVal fdgSpParamSet As dgSpParamSet) As Integer
         Dim nRet As Integer
         Dim nTry As Integer
-        Dim flag As Boolean
+        Dim bRetParam As Boolean
         Try
 
             nRet = 0
@@ -321,7 +321,7 @@ Public Class CDb
             Me.m_vSqlCommand.Parameters.Add(Me.m_vSqlParameter)
             ' Set only once @RET exists, so the Finally reads it only when the parameter was
             ' added.
-            flag = True
+            bRetParam = True
             While True
                 Try
                     nTry += 1
@@ -332,7 +332,7 @@ Public Class CDb
                 End Try
             End While
         Finally
-            If flag Then
+            If bRetParam Then
                 nRet = CInt(Me.m_vSqlCommand.Parameters.Item("@RET").Value)
             End If
             Me.Close()

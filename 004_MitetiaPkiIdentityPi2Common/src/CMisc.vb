@@ -109,15 +109,15 @@ Public Class CMisc
   End Function
 
   Public Shared Function gFile2String(ByVal vXmlElement As XmlElement) As String
-    Dim str0 As StreamReader = Nothing
+    Dim vStreamReader As StreamReader = Nothing
     Dim strFileName As String
 
     Try
       strFileName = gFileName(vXmlElement)
-      str0 = File.OpenText(strFileName)
-      Return (str0.ReadToEnd())
+      vStreamReader = File.OpenText(strFileName)
+      Return (vStreamReader.ReadToEnd())
     Finally
-      If str0 IsNot Nothing Then str0.Close()
+      If vStreamReader IsNot Nothing Then vStreamReader.Close()
     End Try
 
   End Function
