@@ -31,7 +31,7 @@ namespace mitetia.webSocket.wsXml.dispatcher {
                 eltHandler = (global::System.Xml.XmlElement)n[i];
 
                 // Grows the array one slot per handler, so slot i exists before it is filled.
-                m_gaCHandler = (CHandler[])global::Microsoft.VisualBasic.CompilerServices.Utils.CopyArray(m_gaCHandler, new CHandler[m_gaCHandler.Length + 1]);
+                global::System.Array.Resize(ref m_gaCHandler, m_gaCHandler.Length + 1);
                 m_gaCHandler[i] = new CHandler();
                 
                 m_gaCHandler[i].m_strId = eltHandler.GetAttribute("id");
