@@ -336,7 +336,7 @@ Public Class CMisc
     Dim aByteHash() As Byte
     Dim nIdx As Int32
 
-    If strStore <> "" Then vX509Certificate2 = certFromStore(vX509Certificate2, If(strStore = "LM", True, False))
+    If strStore <> "" Then vX509Certificate2 = certFromStore(vX509Certificate2, strStore = "LM")
     If vX509Certificate2 Is Nothing OrElse vX509Certificate2.HasPrivateKey = False Then Throw New Exception("no certificate or no private key")
 
     vRSACryptoServiceProvider = CType(vX509Certificate2.PrivateKey, RSACryptoServiceProvider)
